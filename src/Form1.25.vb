@@ -1,10 +1,6 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' A multiline TextBox needs CR LF for a line break; a lone LF would not start a new line.
-    ''' </summary>
-    Private Const string_de_fin_de_ligne As String = Chr(13) & Chr(10)
     'contenu_du_fichier_txt_csv_en_tableau(,) : tableau de string 2D 
     '=> contient l'ensemble des données d'un fichier .txt .csv d'entrée en format TexBox
     'dimension 1 = n° de filed

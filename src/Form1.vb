@@ -362,11 +362,8 @@ Partial Public Class Form1
     Public nbre_links, row_max_link As Integer, nbre_lignes_fichier_excel_troncons As Integer
     Public row_i_noeud, row_i_en_cours_noeud As Integer
     Public row_max_noeud, nbre_noeuds_penalises As Integer, nbre_categories, row_max_category As Integer
-    Public cadre_reseau_x2_positif As Integer
-    Public cadre_reseau_y1_egal_0 As Integer
-    Public cadre_reseau_y2_positif As Integer
 
-    Public taille_texte As Integer, couleur_trait, couleur_du_noeud, couleur_noeud_O, couleur_noeud_D As String
+    Public couleur_trait, couleur_du_noeud, couleur_noeud_O, couleur_noeud_D As String
     Public noeud_x_min, noeud_x_max, noeud_y_min, noeud_y_max As Integer
     Public amplitude_x_reseau, amplitude_y_reseau, marge_des_graphes_en_metre As Integer
     Public x As Integer
@@ -374,7 +371,6 @@ Partial Public Class Form1
     Public deplacement_noeuds_x As Integer
     Public deplacement_noeuds_y As Integer
     Public demi_largeur_du_noeud, demi_largeur_noeud_O, demi_largeur_noeud_D, ratio_O_sur_D As Integer
-    Public longueur_du_troncon_dbl As Double, x1, y1, x2, y2, decalage_x, decalage_y, coord_x, coord_y As Double
     Public coeff_mult_largeur_trait_dbl() As Double
     Public noeud() As Noeuds
     Public link_1_fixe() As Links_part_1_fixe
