@@ -196,13 +196,13 @@ Partial Public Class Form1
             If debits_tv_link(scenario_i, 0, i) > 0 Then ligne_as_string = ligne_as_string & ";" & CInt(debits_tv_link(scenario_i, 0, i)) Else ligne_as_string = ligne_as_string & ";" & ""
 
             For type_sub_parent_i = 1 To nbr_of_sub_parent_modes
-                If type_sub_parent_link_autorization_veh(type_sub_parent_i).parent_PL = True Then
+                If type_sub_parent_link_autorization_veh(type_sub_parent_i).parent_VL = True Then
                     If debits_mode_veh_output_link(type_sub_parent_i, scenario_i, 0, i) > 0 Then ligne_as_string = ligne_as_string & ";" & CInt(debits_mode_veh_output_link(type_sub_parent_i, scenario_i, 0, i)) Else ligne_as_string = ligne_as_string & ";" & ""
                 End If
             Next
 
             For type_sub_parent_i = 1 To nbr_of_sub_parent_modes
-                If type_sub_parent_link_autorization_veh(type_sub_parent_i).parent_TC = True Then
+                If type_sub_parent_link_autorization_veh(type_sub_parent_i).parent_PL = True Then
                     If debits_mode_veh_output_link(type_sub_parent_i, scenario_i, 0, i) > 0 Then ligne_as_string = ligne_as_string & ";" & CInt(debits_mode_veh_output_link(type_sub_parent_i, scenario_i, 0, i)) Else ligne_as_string = ligne_as_string & ";" & ""
                 End If
             Next

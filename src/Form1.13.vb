@@ -370,7 +370,7 @@ Partial Public Class Form1
 
         For row_zone_depart = 1 To row_max_zone
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_depart) Then
-                ligne_as_string = (noeud(row_noeud_du_id_noeud(noeud_id_de_la_zone_row_zone(row_zone_depart)))).wkt_noeud
+                ligne_as_string = "POINT (" & CStr(zone(row_zone_depart).x_qgis) & " " & CStr(zone(row_zone_depart).y_qgis) & ")"
                 ligne_as_string = ligne_as_string & ";" & noeud_id_de_la_zone_row_zone(row_zone_depart)
                 For scenario_i = 1 To nbre_de_scenarios
                     pipotage_double_1 = 0
@@ -381,8 +381,6 @@ Partial Public Class Form1
                         End If
                     Next
                     ligne_as_string = ligne_as_string & ";" & CInt(pipotage_double_1)
-                Next
-                For scenario_i = 1 To nbre_de_scenarios
                     pipotage_double_2 = 0
                     For row_zone_arrivee = 1 To row_max_zone
                         If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_arrivee) Then
@@ -391,8 +389,6 @@ Partial Public Class Form1
                         End If
                     Next
                     ligne_as_string = ligne_as_string & ";" & CInt(pipotage_double_2)
-                Next
-                For scenario_i = 1 To nbre_de_scenarios
                     ' T is the sum of the E and A totals computed above for this zone.
                     pipotage_double_4 = pipotage_double_1 + pipotage_double_2
                     ligne_as_string = ligne_as_string & ";" & CInt(pipotage_double_4)

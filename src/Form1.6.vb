@@ -980,6 +980,8 @@ Partial Public Class Form1
 
         Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, " - Id node max : " & CStr(num_id_noeud_max) & " (autorised : " & CStr(num_id_noeud_max_limite) & ")")
 
+        Calcul_coordonnees_des_noeuds_pour_affichage_svg()
+
         For row_link_i = 1 To row_max_link
             ' Straight-line lengths come from the node coordinates found above, so they depend on
             ' every end having a node.
