@@ -477,20 +477,20 @@ un_de_de_perdu:
         '=========================================================
         'AFFICHAGE DES CHARGES TEXTES DES NOEUDS
         For row_i_noeud = 1 To row_max_noeud
-            If noeud(row_noeud_du_id_noeud(id)).noeud_existe = True Then
-                If noeud(row_noeud_du_id_noeud(id)).de_construction = False Then
-                    If noeud(row_noeud_du_id_noeud(id)).est_une_zone = False Then
-                        If noeud(row_noeud_du_id_noeud(id)).est_impasse = False Then
-                            pipo_int_1 = CInt(charge_row_noeud(id, scenario_i) - charge_row_noeud(id, 1))
+            If noeud(row_i_noeud).noeud_existe = True Then
+                If noeud(row_i_noeud).de_construction = False Then
+                    If noeud(row_i_noeud).est_une_zone = False Then
+                        If noeud(row_i_noeud).est_impasse = False Then
+                            pipo_int_1 = CInt(charge_row_noeud(row_i_noeud, scenario_i) - charge_row_noeud(row_i_noeud, 1))
                             If pipo_int_1 < 0 Then pipo_int_1 = 0 - pipo_int_1
                             If pipo_int_1 = 0 Then GoTo pas_de_un_de_perdu
-                            If nombre_de_branches_du_carrefour(id, scenario_i) <= 2 Then GoTo pas_de_un_de_perdu
-                            pippox_double = Math.Sqrt(pippox_double)
+                            If nombre_de_branches_du_carrefour(noeud(row_i_noeud).id_noeud, scenario_i) <= 2 Then GoTo pas_de_un_de_perdu
+                            pippox_double = Math.Sqrt(CDbl(pipo_int_1))
                             pippox_double = pippox_double * 120
                             demi_largeur_du_noeud = CInt(Fix(pippox_double * coeff_mult_largeur_trait_dbl(scenario_i)))
                             taille_texte = demi_largeur_du_noeud
-                            ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage - demi_largeur_trait_legende_40) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4) & """ stroke=""grey"" font-size=""" & CStr(taille_texte) & "px"">"
-                            ligne_as_string = ligne_as_string & CStr(Math.Truncate(100 * ((charge_row_noeud(id, scenario_i) - charge_row_noeud(id, 1)) / charge_row_noeud(id, 1)))) & " %"
+                            ligne_as_string = "<text x=""" & CStr(noeud(row_i_noeud).x_pour_affichage - demi_largeur_trait_legende_40) & """ y=""" & CStr(noeud(row_i_noeud).y_pour_affichage + demi_largeur_4) & """ stroke=""grey"" font-size=""" & CStr(taille_texte) & "px"">"
+                            ligne_as_string = ligne_as_string & CStr(Math.Truncate(100 * ((charge_row_noeud(row_i_noeud, scenario_i) - charge_row_noeud(row_i_noeud, 1)) / charge_row_noeud(row_i_noeud, 1)))) & " %"
                             ligne_as_string = ligne_as_string & "</text>"
                             writer.WriteLine(ligne_as_string)
                         End If

@@ -52,7 +52,7 @@ Partial Public Class Form1
         ' "<parent>\_res\R_7_P_<day stamp>". The QGIS root is stamped to the day, while the SVG
         ' folder below is stamped to the minute.
         dossier_racine_output_result_qgis = dossier_parent_identifie & "\_" & column_folder_text(10) & "\" & file_name_text_run & "_" & Numero_du_run_as_str & "_" & periode_hpm_hps_jo_as_string & "_" & date_nom_fichier_sans_les_heures
-        dossier_reseau_output_svg = dossier_parent_identifie & "_\" & column_folder_text(col_hpm) & "\" & column_folder_text(39) & "_" & periode_hpm_hps_jo_as_string & "_" & Numero_du_run_as_str & "_" & date_nom_fichier_avec_les_minutes
+        dossier_reseau_output_svg = dossier_parent_identifie & "\_" & column_folder_text(col_hpm) & "\" & column_folder_text(39) & "_" & periode_hpm_hps_jo_as_string & "_" & Numero_du_run_as_str & "_" & date_nom_fichier_avec_les_minutes
         dossier_reseau_output_arbos_svg = dossier_reseau_output_svg & "\" & column_folder_text(demi_largeur_trait_legende_40)
         prefixe_fichier_resultat_as_string = column_folder_text(demi_largeur_14)
 
@@ -349,7 +349,7 @@ Partial Public Class Form1
                             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_i_zone) = True Then
                                 Call Fichier_qgis_par_scenario_csv_tableau_arbo_par_zone_TV_VL_PL_proc_lente(sous_dossier_8_arbo_zones & "\" & column_folder_text(24) & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "\" & prefixe_4_nom_fichier_arbo_pour_qgis & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "_" & column_folder_text(24) & "_" & column_folder_text(102) & "_" & noeud_id_de_la_zone_row_zone(row_i_zone) & extension_csv, row_i_zone, type_sub_parent_i, 1)
                                 Call Fichier_qgis_par_scenario_csv_tableau_arbo_par_zone_TV_VL_PL_proc_lente(sous_dossier_8_arbo_zones & "\" & column_folder_text(24) & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "\" & prefixe_4_nom_fichier_arbo_pour_qgis & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "_" & column_folder_text(24) & "_" & column_folder_text(103) & "_" & noeud_id_de_la_zone_row_zone(row_i_zone) & extension_csv, row_i_zone, type_sub_parent_i, 2)
-                                Call Fichier_qgis_par_scenario_csv_tableau_arbo_par_zone_TV_VL_PL_proc_lente(sous_dossier_8_arbo_zones & "\" & column_folder_text(24) & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "\" & prefixe_4_nom_fichier_arbo_pour_qgis & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "_" & column_folder_text(24) & "_" & noeud_id_de_la_zone_row_zone(row_i_zone) & extension_csv, row_i_zone, type_sub_parent_i, 3)
+                                Call Fichier_qgis_par_scenario_csv_tableau_arbo_par_zone_TV_VL_PL_proc_lente(sous_dossier_8_arbo_zones & "\" & column_folder_text(24) & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "\" & prefixe_4_nom_fichier_arbo_pour_qgis & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "_" & column_folder_text(24) & "_" & noeud_id_de_la_zone_row_zone(row_i_zone) & extension_csv, row_i_zone, type_sub_parent_i, 3)
                             End If
                         Next
 

@@ -345,6 +345,8 @@ couleur_determinee:
         flux_texte_var_locale.WriteLine(ligne_as_string)
         ligne_as_string = "xmlns:svg=" & Chr(34) & "http://www.w3.org/2000/svg" & Chr(34)
         flux_texte_var_locale.WriteLine(ligne_as_string)
+        ligne_as_string = "xmlns:xlink=" & Chr(34) & "http://www.w3.org/1999/xlink" & Chr(34)
+        flux_texte_var_locale.WriteLine(ligne_as_string)
         ligne_as_string = "xmlns=" & Chr(34) & "http://www.w3.org/2000/svg" & Chr(34)
         flux_texte_var_locale.WriteLine(ligne_as_string)
         ligne_as_string = "xmlns:sodipodi=" & Chr(34) & "http://sodipodi.sourceforge.net/DTD/sodipodi-0.dtd" & Chr(34)
@@ -390,7 +392,7 @@ couleur_determinee:
         ligne_as_string = "</metadata>"
         flux_texte_var_locale.WriteLine(ligne_as_string)
 
-        ligne_as_string = " < defs"
+        ligne_as_string = "<defs"
         flux_texte_var_locale.WriteLine(ligne_as_string)
         ligne_as_string = "id = " & Chr(34) & "defs17364" & Chr(34) & " />"
         flux_texte_var_locale.WriteLine(ligne_as_string)
