@@ -284,6 +284,7 @@ Partial Public Class Form1
         Next
 
         num_matrice_trips_i = 0
+        num_matrice_a_caler = 0
 
         For ligne = 1 To 10
             ' A row with a name but no multiplier was counted above but is skipped here. Its slot
@@ -370,7 +371,6 @@ Partial Public Class Form1
                         End If
                     End If
 
-                    num_matrice_a_caler = 0
                     cell_string = contenu_du_fichier_txt_csv_en_tableau(1 + ligne, colonne + 7)
                     If Cell_pas_vide(cell_string) AndAlso CType(cell_string, Integer) = 1 Then
                         num_matrice_a_caler = num_matrice_trips_i
