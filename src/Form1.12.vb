@@ -21,6 +21,7 @@ Partial Public Class Form1
             For j = 1 To row_max_zone
                 For num_matrice_trips_i = 1 To nbr_of_matrices_trips_input_utilisees
                     If type_input_trips_mode(num_matrice_trips_i).la_matrice_existe = True Then
+                        nbre_trajets_de_la_matrice_pour_type_veh_output(type_input_trips_mode(num_matrice_trips_i).id_row_sub_parent_1, scenario_i) += matrices_type_veh_input(num_matrice_trips_i, i, j)
                         If type_input_trips_mode(num_matrice_trips_i).est_type_trajet_entierement_VL = True Or type_input_trips_mode(num_matrice_trips_i).est_type_trajet_combine_VL_TC = True Then
                             nbre_trajets_de_la_matrice_tv(scenario_i) = nbre_trajets_de_la_matrice_tv(scenario_i) + matrices_type_veh_input(num_matrice_trips_i, i, j)
                         End If
@@ -72,6 +73,7 @@ Partial Public Class Form1
                 ' The result goes into an Integer array, so it is rounded. For example, 7200 s
                 ' over 40 trips gives 3 min. The guard avoids dividing by zero trips.
                 temps_moy_d_un_trajet_en_min(type_sub_parent_i, scenario_i) = (temps_total_trajets_en_s(type_sub_parent_i, scenario_i) / (nbre_trajets_de_la_matrice_pour_type_veh_output(type_sub_parent_i, scenario_i) * 60))
+                longueur_moy_trajet_en_m(type_sub_parent_i, scenario_i) = metres_totaux_parcourus(type_sub_parent_i, scenario_i) / nbre_trajets_de_la_matrice_pour_type_veh_output(type_sub_parent_i, scenario_i)
             End If
         Next
 

@@ -135,18 +135,22 @@ Partial Public Class Form1
 
         ligne_as_string = "Nombre de trajets TV"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(nbre_trajets_de_la_matrice_tv(scenario_i)))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "Nombre de trajets uvp"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, "UVP")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "Nombre de trajets VL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, "VL")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "Nombre de trajets PL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, "PL")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = ""
@@ -154,18 +158,22 @@ Partial Public Class Form1
 
         ligne_as_string = "Nombre total de km parcourus TV"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(metres_totaux_parcourus, "TV") / 1000))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "Nombre total de km parcourus UVP"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(metres_totaux_parcourus, "UVP") / 1000))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "Nombre total de km parcourus VL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(metres_totaux_parcourus, "VL") / 1000))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "Nombre total de km parcourus PL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(metres_totaux_parcourus, "PL") / 1000))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = ""
@@ -187,18 +195,22 @@ Partial Public Class Form1
 
         ligne_as_string = "temps total de déplacement (en heure) TV"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_h, "TV")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps total de déplacement (en heure) UVP"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_h, "UVP")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps total de déplacement (en heure) VL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_h, "VL")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps total de déplacement (en heure) PL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_h, "PL")))
         Next
         sw.WriteLine(ligne_as_string)
 
@@ -208,18 +220,22 @@ Partial Public Class Form1
 
         ligne_as_string = "temps total de déplacement (en seconde) TV"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_s, "TV")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps total de déplacement (en seconde) UVP"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_s, "UVP")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps total de déplacement (en seconde) VL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_s, "VL")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps total de déplacement (en seconde) PL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Somme_des_sub_modes(temps_total_trajets_en_s, "PL")))
         Next
         sw.WriteLine(ligne_as_string)
 
@@ -238,18 +254,22 @@ Partial Public Class Form1
 
         ligne_as_string = "temps moy d un trajet sur le réseau (en min) TV"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "TV") / 60))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps moy d un trajet sur le réseau (en min) UVP"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "UVP") / 60))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps moy d un trajet sur le réseau (en min) VL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "VL") / 60))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps moy d un trajet sur le réseau (en min) PL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "PL") / 60))
         Next
         sw.WriteLine(ligne_as_string)
 
@@ -258,18 +278,22 @@ Partial Public Class Form1
 
         ligne_as_string = "temps moy d un trajet sur le réseau (en sec) TV"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "TV")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps moy d un trajet sur le réseau (en sec) UVP"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "UVP")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps moy d un trajet sur le réseau (en sec) VL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "VL")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "temps moy d un trajet sur le réseau (en sec) PL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(temps_total_trajets_en_s, "PL")))
         Next
         sw.WriteLine(ligne_as_string)
 
@@ -279,18 +303,22 @@ Partial Public Class Form1
 
         ligne_as_string = "longueur_moyenne d un trajet sur le réseau (en m) TV"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(metres_totaux_parcourus, "TV")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "longueur_moyenne d un trajet sur le réseau (en m) UVP"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(metres_totaux_parcourus, "UVP")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "longueur_moyenne d un trajet sur le réseau (en m) VL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(metres_totaux_parcourus, "VL")))
         Next
         sw.WriteLine(ligne_as_string)
         ligne_as_string = "longueur_moyenne d un trajet sur le réseau (en m) PL"
         For scenario_i = 1 To nbre_de_scenarios
+            ligne_as_string = ligne_as_string & ";" & CStr(Math.Round(Moyenne_par_trajet_des_sub_modes(metres_totaux_parcourus, "PL")))
         Next
         sw.WriteLine(ligne_as_string)
 
@@ -322,6 +350,33 @@ Partial Public Class Form1
         sw.Close()
 
     End Sub
+
+    ''' <summary>
+    ''' Sums a figure of scenario_i held per sub-mode, as (sub-mode, scenario), over the sub-modes:
+    ''' "TV" weighs each by coeff_tv and "UVP" by coeff_uvp, as the link flows do, and "VL" and
+    ''' "PL" take the sub-modes whose parent is car or truck.
+    ''' </summary>
+    Function Somme_des_sub_modes(valeurs As Array, type_veh As String) As Double
+        Somme_des_sub_modes = 0
+        For submode_base_bis = 1 To nbr_of_sub_parent_modes
+            pipo_double_0 = 0
+            If type_veh = "TV" Then pipo_double_0 = type_sub_parent_link_autorization_veh(submode_base_bis).coeff_tv
+            If type_veh = "UVP" Then pipo_double_0 = type_sub_parent_link_autorization_veh(submode_base_bis).coeff_uvp
+            If type_veh = "VL" And type_sub_parent_link_autorization_veh(submode_base_bis).parent_VL Then pipo_double_0 = 1
+            If type_veh = "PL" And type_sub_parent_link_autorization_veh(submode_base_bis).parent_PL Then pipo_double_0 = 1
+            Somme_des_sub_modes = Somme_des_sub_modes + pipo_double_0 * valeurs.GetValue(submode_base_bis, scenario_i)
+        Next
+    End Function
+
+    ''' <summary>
+    ''' The same sum divided by the sub-modes' trips, or 0 when they have none.
+    ''' </summary>
+    Function Moyenne_par_trajet_des_sub_modes(valeurs As Array, type_veh As String) As Double
+        Moyenne_par_trajet_des_sub_modes = 0
+        If Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, type_veh) > 0 Then
+            Moyenne_par_trajet_des_sub_modes = Somme_des_sub_modes(valeurs, type_veh) / Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, type_veh)
+        End If
+    End Function
 
     ''' <summary>
     ''' Writes the whole log text with one WriteLine, which adds a single line break at the end. A
