@@ -8,11 +8,7 @@ Public Class Model
     Public ReadOnly Form As StaTrAff.Form1
 
     Public Sub New(Optional change As Action(Of String) = Nothing)
-        Dim source As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(source, "example"))
-            source = Path.GetDirectoryName(source)
-        Loop
-        source = Path.Combine(source, "example")
+        Dim source As String = Path.Combine(Repository(), "example")
         Folder = Path.Combine(Path.GetTempPath(), "qtraf_" & Guid.NewGuid().ToString("N"))
         For Each file As String In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
             Dim target As String = Folder & file.Substring(source.Length)
@@ -24,6 +20,15 @@ Public Class Model
         Form = New StaTrAff.Form1()
         Form.Show()
     End Sub
+
+    ''' <summary>The checkout: the first folder above the tests that holds example/.</summary>
+    Public Shared Function Repository() As String
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until Directory.Exists(Path.Combine(folder, "example"))
+            folder = Path.GetDirectoryName(folder)
+        Loop
+        Return folder
+    End Function
 
     ''' <summary>Sets row <paramref name="row"/> of a parameters file to "label;value".</summary>
     Public Shared Sub SetParameter(folder As String, file As String, row As Integer, value As String)
