@@ -11,6 +11,8 @@ Public Class Model
         Dim source As String = Path.Combine(Repository(), "example")
         Folder = Path.Combine(Path.GetTempPath(), "qtraf_" & Guid.NewGuid().ToString("N"))
         For Each file As String In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+            ' Only the model: not what a run of the program left there.
+            If file.Contains("run_number") OrElse file.Contains("_out_results") OrElse file.Contains("calibrated_matrices") Then Continue For
             Dim target As String = Folder & file.Substring(source.Length)
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             System.IO.File.Copy(file, target)
