@@ -69,10 +69,12 @@ Partial Public Class Form1
         Call Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "Number of scenario(s) :                " & nbre_de_scenarios)
 
         Call Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "________________________________________________________")
-        ' Only the value 2 prints the warning. Every other value, 1 included, prints the second
-        ' line. The arbo outputs further down are produced whenever the value is above 0.
+        ' Only the value 2 prints the warning, and 1 the arbo of the flagged links. The arbo
+        ' outputs further down are produced whenever the value is above 0.
         If creer_les_fichiers_arbo_0_1_2 = 2 Then
             Call Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "                           <<  WARNING ! All arbo  >>")
+        ElseIf creer_les_fichiers_arbo_0_1_2 = 1 Then
+            Call Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "                              << with arbo >>")
         Else
             Call Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "                              << without arbo >>")
         End If

@@ -65,6 +65,7 @@ Public Class RunTests
     <Fact>
     Public Sub Arbo_link_table_holds_the_trips_of_the_OD_pairs_that_use_it()
         ' Link 3 carries the cars from zone 1 to zones 2 (300) and 3 (200), and nothing else.
+        Assert.Contains("<< with arbo >>", model.Form.texte_complet_de_la_fenetre_verbose)
         Dim table As String()() = model.Table("car_link_3.csv")
         Dim flows = table.Skip(1).ToDictionary(Function(r) r(1), Function(r) r(2))
         Assert.Equal(New Dictionary(Of String, String) From {{"1", "500"}, {"3", "500"}, {"21", "200"}, {"23", "200"}, {"25", "500"}, {"28", "300"}, {"30", "200"}}, flows)
