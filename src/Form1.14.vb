@@ -372,9 +372,10 @@ Partial Public Class Form1
     ''' The same sum divided by the sub-modes' trips, or 0 when they have none.
     ''' </summary>
     Function Moyenne_par_trajet_des_sub_modes(valeurs As Array, type_veh As String) As Double
+        Dim trajets As Double = Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, type_veh)
         Moyenne_par_trajet_des_sub_modes = 0
-        If Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, type_veh) > 0 Then
-            Moyenne_par_trajet_des_sub_modes = Somme_des_sub_modes(valeurs, type_veh) / Somme_des_sub_modes(nbre_trajets_de_la_matrice_pour_type_veh_output, type_veh)
+        If trajets > 0 Then
+            Moyenne_par_trajet_des_sub_modes = Somme_des_sub_modes(valeurs, type_veh) / trajets
         End If
     End Function
 
