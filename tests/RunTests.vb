@@ -73,7 +73,7 @@ Public Class RunTests
 
     <Fact>
     Public Sub General_results_match_the_matrices_and_the_link_flows()
-        Dim rows = File.ReadAllLines(Directory.GetFiles(model.Results(), "general_results_run_1.csv", SearchOption.AllDirectories).Single()).Select(Function(l) l.Split(";"c)).ToArray()
+        Dim rows As String()() = model.Table("general_results_run_1.csv")
         Dim row = Function(label As String) rows.First(Function(r) r(0) = label).Skip(1).ToArray()
         Assert.Equal({"1020", "1020"}, row("Nombre de trajets TV"))
         Assert.Equal({"950", "950"}, row("Nombre de trajets VL"))
