@@ -33,8 +33,8 @@ Partial Public Class Form1
 
                         For row_link_de_calage = 1 To nombre_total_de_points_de_calage
                             ' Each OD adds its flow once for every calibration point it crosses,
-                            ' so 10 trips crossing three points add 30. These sums add to whatever
-                            ' the arrays already hold.
+                            ' so 10 trips crossing three points add 30. The totals are cleared
+                            ' again before the cell sums below.
                             matrices_a_caler_input_total_Origine(row_i_zone) = matrices_a_caler_input_total_Origine(row_i_zone) + link_de_calage_flux_od(row_i_zone, row_j_zone, row_link_de_calage)
                             matrices_a_caler_input_total_Destination(row_j_zone) = matrices_a_caler_input_total_Destination(row_j_zone) + link_de_calage_flux_od(row_i_zone, row_j_zone, row_link_de_calage)
                         Next
@@ -86,10 +86,14 @@ Partial Public Class Form1
                 Next
 
                 For row_i_zone = 1 To row_max_zone
+                    matrices_a_caler_input_total_Origine(row_i_zone) = 0.0#
+                    matrices_a_caler_input_total_Destination(row_i_zone) = 0.0#
+                Next
+
+                For row_i_zone = 1 To row_max_zone
 
                     For row_j_zone = 1 To row_max_zone
-                        ' These cell totals add onto the link-based sums above, because nothing
-                        ' resets the arrays in between.
+                        ' The origin and destination totals are the cell sums of the matrix.
                         matrices_a_caler_input_total_Origine(row_i_zone) = matrices_a_caler_input_total_Origine(row_i_zone) + matrices_type_veh_input_calee(row_i_zone, row_j_zone)
                         matrices_a_caler_input_total_Destination(row_j_zone) = matrices_a_caler_input_total_Destination(row_j_zone) + matrices_type_veh_input_calee(row_i_zone, row_j_zone)
                     Next
