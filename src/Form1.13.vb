@@ -376,15 +376,16 @@ Partial Public Class Form1
                     pipotage_double_1 = 0
                     For row_zone_arrivee = 1 To row_max_zone
                         If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_arrivee) Then
-                            ' The sums read matrix 1 and count only existing destination zones.
-                            pipotage_double_1 += matrices_type_veh_input(1, row_zone_depart, row_zone_arrivee)
+                            ' The sums read matrix 1 of the scenario and count only existing
+                            ' destination zones.
+                            pipotage_double_1 += matrice_1_du_scenario(scenario_i, row_zone_depart, row_zone_arrivee)
                         End If
                     Next
                     ligne_as_string = ligne_as_string & ";" & CInt(pipotage_double_1)
                     pipotage_double_2 = 0
                     For row_zone_arrivee = 1 To row_max_zone
                         If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_arrivee) Then
-                            pipotage_double_2 += matrices_type_veh_input(1, row_zone_arrivee, row_zone_depart)
+                            pipotage_double_2 += matrice_1_du_scenario(scenario_i, row_zone_arrivee, row_zone_depart)
 
                         End If
                     Next

@@ -224,6 +224,7 @@ Partial Public Class Form1
 
         'Redim des matrices type_veh_input
         ReDim matrices_type_veh_input(nbr_of_matrices_trips_input_utilisees, row_max_zone, row_max_zone)
+        ReDim matrice_1_du_scenario(nbre_de_scenarios, row_max_zone, row_max_zone)
         ReDim flux_a_affecter_input_veh(row_max_zone, row_max_zone)
         ReDim flux_deja_affecte_pour_type_veh_input(nbr_of_matrices_trips_input_utilisees, row_max_zone, row_max_zone)
         ReDim total_flux_matrice_restant_a_affecter_apres_l_iteration_pour_type_veh_input(nbr_of_matrices_trips_input_utilisees)
@@ -324,12 +325,12 @@ Partial Public Class Form1
                     For ligne = 0 To row_max_zone + taille_supp_de_fichier_matrice - 5
                         If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 2)) Then
                             id_noeud_depart = contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 2)
-                            If (noeud_de_la_matrice_existe_dans_la_liste_des_noeuds_generateurs(id_noeud_depart)) Then
+                            If (id_noeud_depart <= num_id_noeud_max AndAlso noeud_de_la_matrice_existe_dans_la_liste_des_noeuds_generateurs(id_noeud_depart)) Then
                                 row_zone_depart = noeud(row_noeud_du_id_noeud(id_noeud_depart)).row_zone
                                 For colonne = 0 To row_max_zone + taille_supp_de_fichier_matrice - 5
                                     If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(2, 4 + colonne))) Then
                                         id_noeud_arrivee = contenu_du_fichier_txt_csv_en_tableau(2, 4 + colonne)
-                                        If (noeud_de_la_matrice_existe_dans_la_liste_des_noeuds_generateurs(id_noeud_arrivee)) Then
+                                        If (id_noeud_arrivee <= num_id_noeud_max AndAlso noeud_de_la_matrice_existe_dans_la_liste_des_noeuds_generateurs(id_noeud_arrivee)) Then
                                             row_zone_arrivee = noeud(row_noeud_du_id_noeud(id_noeud_arrivee)).row_zone
                                             ' Intra-zone cells are skipped, so the diagonal stays
                                             ' at the 0 set above.
@@ -373,6 +374,8 @@ Partial Public Class Form1
 
         For row_zone_depart = 1 To row_max_zone
             For row_zone_arrivee = 1 To row_max_zone
+                ' Matrix 1 is kept for each scenario for the zones table written after the loop.
+                matrice_1_du_scenario(scenario_i, row_zone_depart, row_zone_arrivee) = matrices_type_veh_input(1, row_zone_depart, row_zone_arrivee)
                 For num_matrice_trips_i = 1 To nbr_of_matrices_trips_input_utilisees
                     ' Only matrices flagged la_matrice_existe are summed. If the flag is set but
                     ' the file is missing, the sum is 0.

@@ -259,6 +259,7 @@ Partial Public Class Form1
     Public total_flux_matrice_restant_a_affecter_apres_l_iteration_pour_type_veh_input() As Double
     Public flux_total_restant_a_affecter_pour_condition_d_arret_de_la_boucle_iterations As Double
     Public matrices_type_veh_input(,,) As Double
+    Public matrice_1_du_scenario(,,) As Double
     Public tv_ou_uvp As String
     Public nombre_de_modes_autorises_dans_la_matrice() As Integer
     Public flux_de_la_zone_depart_a_affecter, flux_restant_a_affecter_pour_l_OD As Double
