@@ -314,6 +314,7 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
 					ligne_as_string = ligne_as_string & id & ""
 					ligne_as_string = ligne_as_string & "</text>"
+					fichier_txt.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
@@ -335,6 +336,7 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
 					ligne_as_string = ligne_as_string & "Zone " & j & ""
 					ligne_as_string = ligne_as_string & "</text>"
+					fichier_txt.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
@@ -612,6 +614,7 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
 					ligne_as_string = ligne_as_string & id & ""
 					ligne_as_string = ligne_as_string & "</text>"
+					fichier_txt.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
@@ -633,6 +636,7 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
 					ligne_as_string = ligne_as_string & "Zone " & j & ""
 					ligne_as_string = ligne_as_string & "</text>"
+					fichier_txt.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next

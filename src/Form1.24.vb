@@ -184,10 +184,10 @@ couleur_determinee:
                             .demi_largeur_trait_dbl = Math.Abs(.matrices_type_veh_input(1, .row_zone_depart, .row_zone_arrivee) * .coeff_largeur_trait_troncons_dbl * 3)
                             If .demi_largeur_trait_dbl < 1 Then .demi_largeur_trait_dbl = 1
                             .couleur_trait = "orange"
-                            .x1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_depart_du_row_link(.i))).x_pour_affichage
-                            .y1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_depart_du_row_link(.i))).y_pour_affichage
-                            .x2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_arrivee_du_row_link(.i))).x_pour_affichage
-                            .y2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_arrivee_du_row_link(.i))).y_pour_affichage
+                            .x1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_depart))).x_pour_affichage
+                            .y1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_depart))).y_pour_affichage
+                            .x2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_arrivee))).x_pour_affichage
+                            .y2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_arrivee))).y_pour_affichage
 
                             .decalage_x = -.y2 + .y1
                             .decalage_y = -.x1 + .x2
@@ -236,10 +236,10 @@ couleur_determinee:
                             .demi_largeur_trait_dbl = Math.Abs(.matrices_type_veh_input(1, .row_zone_depart, .row_zone_arrivee) * .coeff_largeur_trait_troncons_dbl * 3)
                             If .demi_largeur_trait_dbl < 1 Then .demi_largeur_trait_dbl = 1
 
-                            .x1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_depart_du_row_link(.i))).x_pour_affichage
-                            .y1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_depart_du_row_link(.i))).y_pour_affichage
-                            .x2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_arrivee_du_row_link(.i))).x_pour_affichage
-                            .y2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_arrivee_du_row_link(.i))).y_pour_affichage
+                            .x1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_depart))).x_pour_affichage
+                            .y1 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_depart))).y_pour_affichage
+                            .x2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_arrivee))).x_pour_affichage
+                            .y2 = .noeud(.row_noeud_du_id_noeud(.noeud_id_de_la_zone_row_zone(.row_zone_arrivee))).y_pour_affichage
 
                             ' The value goes at the midpoint of the two ends, pushed out by twice
                             ' the side offset so it sits past the edge of the drawn line. Example:
@@ -475,7 +475,7 @@ couleur_determinee:
         ' initialisation du nombre de branches par carrefours
 
         With Me
-            For .scenario_i = 1 To .nbre_de_scenarios
+            For .scenario_i = 0 To .nbre_de_scenarios
                 For .row_i_noeud = 1 To .row_max_noeud
                     .nombre_de_branches_du_carrefour(.row_i_noeud, .scenario_i) = 0
                 Next .row_i_noeud
