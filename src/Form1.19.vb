@@ -446,10 +446,9 @@ Partial Public Class Form1
                             ' The GoTo jumps to the label just before Next, so it moves on to the
                             ' next node.
                             If pipo_int_1 = 0 Then GoTo un_de_de_perdu
-                            ' nombre_de_branches_du_carrefour is indexed by the node id, while
-                            ' charge_row_noeud is indexed by row. Nodes with two branches or fewer
-                            ' get no delta circle.
-                            If nombre_de_branches_du_carrefour(noeud(row_i_noeud).id_noeud, scenario_i) <= 2 Then GoTo un_de_de_perdu
+                            ' nombre_de_branches_du_carrefour, like charge_row_noeud, is indexed
+                            ' by row. Nodes with two branches or fewer get no delta circle.
+                            If nombre_de_branches_du_carrefour(row_i_noeud, scenario_i) <= 2 Then GoTo un_de_de_perdu
                             ' The radius grows with the square root of the change, so circle area
                             ' tracks the change. Example: a change of 400 gives 20 × 350 = 7000,
                             ' and a coefficient of 0.01 turns that into radius 70.
@@ -484,7 +483,7 @@ un_de_de_perdu:
                             pipo_int_1 = CInt(charge_row_noeud(row_i_noeud, scenario_i) - charge_row_noeud(row_i_noeud, 1))
                             If pipo_int_1 < 0 Then pipo_int_1 = 0 - pipo_int_1
                             If pipo_int_1 = 0 Then GoTo pas_de_un_de_perdu
-                            If nombre_de_branches_du_carrefour(noeud(row_i_noeud).id_noeud, scenario_i) <= 2 Then GoTo pas_de_un_de_perdu
+                            If nombre_de_branches_du_carrefour(row_i_noeud, scenario_i) <= 2 Then GoTo pas_de_un_de_perdu
                             pippox_double = Math.Sqrt(CDbl(pipo_int_1))
                             pippox_double = pippox_double * 120
                             demi_largeur_du_noeud = CInt(Fix(pippox_double * coeff_mult_largeur_trait_dbl(scenario_i)))

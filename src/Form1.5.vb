@@ -25,13 +25,13 @@ Partial Public Class Form1
             cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)
             If Cell_pas_vide(cell_string) Then
                 ' A non-numeric id makes CType throw, so column 1 must hold integers or stay
-                ' empty.
+                ' empty. Only the ids above 9 that the loop below stores are counted.
                 id = CType(cell_string, Integer)
-                If id > 0 Then
+                If id > 9 Then
                     nbre_categories = nbre_categories + 1
                 End If
             End If
-        Loop While i < nbre_max_category And id > 0
+        Loop While i < nbre_max_category
         row_max_category = nbre_categories
 
         Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "Number of links categories : " & nbre_categories)
@@ -215,8 +215,12 @@ Partial Public Class Form1
 
         id_max_zone = 0
 
+        ' Zone rows are the counted lines in turn, so a line without an id is passed over.
+        ligne_en_cours = 1
         For row_i_zone = 1 To row_max_zone
-            ligne_en_cours = row_i_zone + 1
+            Do
+                ligne_en_cours = ligne_en_cours + 1
+            Loop Until Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2))
             If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) Then
                 zone(row_i_zone).id_zone = CType(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2), Integer)
                 noeud_id_de_la_zone_row_zone(row_i_zone) = zone(row_i_zone).id_zone
@@ -368,8 +372,12 @@ Partial Public Class Form1
         Next
 
         id_max_pole_d_echange = 0
+        ' P&R rows are the counted lines in turn, so a line without a valid id is passed over.
+        ligne_en_cours = 1
         For row_i_pole_correspondance = 1 To row_max_pole_correspondance
-            ligne_en_cours = row_i_pole_correspondance + 1
+            Do
+                ligne_en_cours = ligne_en_cours + 1
+            Loop Until Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2))
             If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) Then
                 pole_d_echange(row_i_pole_correspondance).id_pole_d_echange = CType(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2), Integer)
 

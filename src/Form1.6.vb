@@ -54,10 +54,10 @@ Partial Public Class Form1
                     Proc_warning_critical_and_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " ne contient pas de coordonnees WKT")
                 Else
                     If contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2) = "" Then    '    =============================== pas de ID de link to verif
-                        Proc_warning_non_critical_without_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " ne contient pas d ID de link")
+                        Proc_warning_critical_and_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " ne contient pas d ID de link")
                     Else
                         If Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) = False Then
-                            Proc_warning_non_critical_without_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " contient un ID of the link is not an integer")
+                            Proc_warning_critical_and_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " contient un ID of the link is not an integer")
                         Else
                             If (CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) < 0) Then
                                 Proc_warning_non_critical_without_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " contient un ID de link negatif")
@@ -637,9 +637,9 @@ Partial Public Class Form1
 
         Next row_i_noeud
 
-        ' Network nodes are appended after the zones. Their IDs count up by 1 from the ID in the
-        ' previous row, so the first network node gets the last zone's ID plus 1. For example, if
-        ' the last zone ID is 120, the first network node ID is 121.
+        ' Network nodes are appended after the zones. The first network node gets the largest zone
+        ' ID plus 1 and the others count up by 1 from the ID in the previous row. For example, if
+        ' the largest zone ID is 120, the first network node ID is 121.
         row_i_en_cours_noeud = row_max_zone + 0
         id_noeud = 0
 
@@ -684,13 +684,13 @@ Partial Public Class Form1
                 End If
 
                 ' The first link always creates its start node. It creates an end node only when
-                ' its two ends differ, so a closed first link leaves its arrival unset.
+                ' its two ends differ, so a closed first link arrives at its start node.
                 If row_link_i = 1 Then
                     row_i_en_cours_noeud = row_i_en_cours_noeud + 1
                     provisoire_row_noeud_x_qgis(row_i_en_cours_noeud) = coord_du_link_X1
                     provisoire_row_noeud_y_qgis(row_i_en_cours_noeud) = coord_du_link_Y1
 
-                    provisoire_row_noeud_id_noeud(row_i_en_cours_noeud) = provisoire_row_noeud_id_noeud(row_i_en_cours_noeud - 1) + 1
+                    provisoire_row_noeud_id_noeud(row_i_en_cours_noeud) = id_max_zone + 1
                     provisoire_row_noeud_depart_du_link_id_qgis(link_1_fixe(row_link_i).id_qgis_link) = row_i_en_cours_noeud
 
                     '  pas de doublon si A=B et C=D
@@ -702,7 +702,8 @@ Partial Public Class Form1
                         provisoire_row_noeud_id_noeud(row_i_en_cours_noeud) = provisoire_row_noeud_id_noeud(row_i_en_cours_noeud - 1) + 1
                         provisoire_row_noeud_arrivee_du_link_id_qgis(link_1_fixe(row_link_i).id_qgis_link) = row_i_en_cours_noeud
 
-
+                    Else
+                        provisoire_row_noeud_arrivee_du_link_id_qgis(link_1_fixe(row_link_i).id_qgis_link) = row_i_en_cours_noeud
                     End If
 
                 End If
@@ -847,7 +848,7 @@ Partial Public Class Form1
         ' node and the second runs back.
         For row_i_zone = 1 To row_max_zone
 
-            ligne_en_cours = row_max_des_links_hors_connecteurs + 2 - 1 + row_i_zone
+            ligne_en_cours = row_max_des_links_hors_connecteurs + 2 * row_i_zone
             id_qgis_du_link_en_cours = id_qgis_du_link_en_cours + 1
 
             row_troncon_en_cours = row_troncon_en_cours + 1
@@ -873,7 +874,7 @@ Partial Public Class Form1
 
             Next scenario_i
 
-            ligne_en_cours = row_max_des_links_hors_connecteurs + 2 - 1 + row_i_zone + 1
+            ligne_en_cours = row_max_des_links_hors_connecteurs + 2 * row_i_zone + 1
             id_qgis_du_link_en_cours = id_qgis_du_link_en_cours + 1
 
             row_troncon_en_cours = row_troncon_en_cours + 1
@@ -986,6 +987,17 @@ Partial Public Class Form1
             ' Straight-line lengths come from the node coordinates found above, so they depend on
             ' every end having a node.
             link_1_fixe(row_link_i).longueur_a_vol_d_oiseau_en_m = Fonction_distance_en_m_entre_deux_row_noeuds(noeud_row_depart_du_row_link(row_link_i), noeud_row_arrivee_du_row_link(row_link_i))
+            ' A link without a valid length cell takes the corrected straight-line length, and its
+            ' free-flow time follows from it as for the other links.
+            If link_1_fixe(row_link_i).longueur_reelle_en_m = 0 Then
+                link_1_fixe(row_link_i).longueur_reelle_en_m = CInt(coeff_correcteur_longueur_link_a_vol_d_oiseau * link_1_fixe(row_link_i).longueur_a_vol_d_oiseau_en_m)
+                If link_1_fixe(row_link_i).vitesse_en_ms_a_vide > 0 Then
+                    link_1_fixe(row_link_i).tps_s_parcours_a_vide = Math.Max(link_1_fixe(row_link_i).longueur_reelle_en_m / link_1_fixe(row_link_i).vitesse_en_ms_a_vide, tps_en_s_de_parcours_min_d_un_troncon_a_vide)
+                    For scenario_i = 1 To nbre_de_scenarios
+                        link_2_suite(scenario_i, row_link_i).tps_parcours_en_charge_en_s = link_1_fixe(row_link_i).tps_s_parcours_a_vide
+                    Next scenario_i
+                End If
+            End If
         Next row_link_i
 
         'donc on ne verifie pas si les links seraient connectes par un proc generique
