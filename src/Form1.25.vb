@@ -287,6 +287,7 @@ Partial Public Class Form1
             delta_x = delta_x - noeud(noeud_row_depart_du_row_link(row_link_i)).x_pour_affichage
             delta_y = noeud(noeud_row_arrivee_du_row_link(row_link_i)).y_pour_affichage
             delta_y = delta_y - noeud(noeud_row_depart_du_row_link(row_link_i)).y_pour_affichage
+            angle_absolu_du_link = 0
 
             'CALCUL EN DEGRES ENTRE 0 ET 180 dans sens antihoraire OU 0 ET -180 dans sens horaire 
             If delta_x = 0 Then

@@ -41,21 +41,22 @@ Partial Public Class Form1
     Sub Recupere_la_date_actuelle()
 
         'Recupere la date actuelle
+        Dim maintenant As DateTime = System.DateTime.Now
 
-        annee_as_string = CStr(System.DateTime.Now.Year - 2000)
+        annee_as_string = CStr(maintenant.Year - 2000)
 
-        month_as_string = CStr(System.DateTime.Now.Month)
-        If System.DateTime.Now.Month < 10 Then month_as_string = "0" + month_as_string
+        month_as_string = CStr(maintenant.Month)
+        If maintenant.Month < 10 Then month_as_string = "0" + month_as_string
 
-        day_as_string = CStr(System.DateTime.Now.Day)
-        If System.DateTime.Now.Day < 10 Then day_as_string = "0" + day_as_string
+        day_as_string = CStr(maintenant.Day)
+        If maintenant.Day < 10 Then day_as_string = "0" + day_as_string
 
-        hour_as_string = CStr(System.DateTime.Now.Hour)
-        If System.DateTime.Now.Hour < 10 Then hour_as_string = "0" + hour_as_string
+        hour_as_string = CStr(maintenant.Hour)
+        If maintenant.Hour < 10 Then hour_as_string = "0" + hour_as_string
 
 
-        min_as_string = CStr(System.DateTime.Now.Minute)
-        If System.DateTime.Now.Minute < 10 Then min_as_string = "0" + min_as_string
+        min_as_string = CStr(maintenant.Minute)
+        If maintenant.Minute < 10 Then min_as_string = "0" + min_as_string
 
         ' The format is two-digit year, month and day, then "_", the hour, "h" and the minutes.
         date_nom_fichier_avec_les_minutes = annee_as_string + month_as_string + day_as_string + "_" + hour_as_string + "h" + min_as_string
@@ -571,7 +572,7 @@ Partial Public Class Form1
 
                             If cout_generalise_troncon_uvp(row_link_i) <= tolerance_cout_gen_parcours_troncon + potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), 1) - potentiel_du_row_noeud_depuis_O(noeud_row_depart_du_row_link(row_link_i), 1) Then
 
-                                If cout_generalise_troncon_uvp(row_link_i) + tolerance_cout_gen_parcours_troncon <= potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), 1) - potentiel_du_row_noeud_depuis_O(noeud_row_depart_du_row_link(row_link_i), 1) Then
+                                If cout_generalise_troncon_uvp(row_link_i) + tolerance_cout_gen_parcours_troncon >= potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), 1) - potentiel_du_row_noeud_depuis_O(noeud_row_depart_du_row_link(row_link_i), 1) Then
 
                                     Fonction_row_noeud_precedent_du_chemin_le_plus_court_ne_sert_pas_ne_marche_que_pour_VL = noeud_row_depart_du_row_link(row_link_i)
 

@@ -46,6 +46,7 @@ Partial Public Class Form1
 
         ' A pair with zero or negative flow traces nothing, and every path flag keeps its previous
         ' value.
+        loop_i = 0
         If flux_a_affecter_input_veh(row_zone_depart, row_zone_arrivee) > 0 Then
 
             noeud_row_en_cours_du_chemin_en_partant_de_la_fin = noeud_row_de_la_zone_row_zone(row_zone_arrivee) 'on COMPTE que les flux considerees sont entrants cad qu'un arbo 0 partant des origines est lancé au debut du calcul
