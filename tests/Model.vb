@@ -40,6 +40,19 @@ Public Class Model
         System.IO.File.WriteAllLines(name, lines)
     End Sub
 
+    ''' <summary>Clicks <paramref name="button"/>, closing each message box it opens as a user would.</summary>
+    Public Shared Sub Click(button As Button)
+        Dim closer As New Timer With {.Interval = 300}
+        AddHandler closer.Tick, Sub()
+                                    For Each box As Form In Application.OpenForms
+                                        If TypeOf box IsNot StaTrAff.Form1 Then box.Close() : Exit For
+                                    Next
+                                End Sub
+        closer.Start()
+        button.PerformClick()
+        closer.Stop()
+    End Sub
+
     Public Function Results() As String
         Return Directory.GetDirectories(Path.Combine(Folder, "_out_results_wkt"))(0)
     End Function

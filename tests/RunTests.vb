@@ -60,6 +60,25 @@ Public Class RunTests
             highest = Math.Min(highest, (width + 1) / (2 * flow))
         Next
         Assert.True(lowest < highest)
+        Dim drawing = Function(suffix As String) documents(Array.FindIndex(drawings, Function(d) d.EndsWith(suffix)))
+        ' Both load drawings name the nodes and the zones.
+        For Each loads As String In {"car", "truck"}
+            Dim texts = drawing("scen_1_net_base_mat_2025_hpm_" & loads & "_loads_traffic_conditions.svg").Descendants().Where(Function(e) e.Name.LocalName = "text").Select(Function(e) e.Value)
+            Assert.Contains("12", texts)
+            Assert.Contains("Zone 3", texts)
+        Next
+        ' Node delta labels: one at each changed node's circle, sized from that node's change
+        ' (120 times its root, the circle 350 times).
+        Dim delta = drawing("scen_2_net_closed_mat_2025_hpm_truck_node_load_differences.svg").Descendants()
+        Dim circles = delta.Where(Function(e) e.Name.LocalName = "circle" AndAlso {"red", "limegreen"}.Contains(CStr(e.Attribute("fill")))).ToArray()
+        Dim labels = delta.Where(Function(e) e.Name.LocalName = "text" AndAlso e.Value.EndsWith("%")).ToArray()
+        Assert.Equal(4, circles.Length)
+        Assert.Equal(circles.Length, labels.Length)
+        For Each circle In circles
+            Dim label = labels.Single(Function(t) CInt(t.Attribute("x")) = CInt(circle.Attribute("cx")) - 40 AndAlso CInt(t.Attribute("y")) = CInt(circle.Attribute("cy")) + 20)
+            Dim size As Double = CInt(circle.Attribute("r")) * 120 / 350
+            Assert.InRange(CInt(CStr(label.Attribute("font-size")).Replace("px", "")), size - 1, size + 1)
+        Next
     End Sub
 
     <Fact>
@@ -129,6 +148,67 @@ Public Class OtherRunTests
         Assert.InRange(od12 + od13, 251, 499)
         Assert.True(od12 < 300 AndAlso od13 < 200)
         Assert.Equal({"", "2", "", "150", "0", "100"}, calibrated(4))
+        ' The totals of the calibrated matrix are its cell sums: 300 + 200 from zone 1, 150 + 120
+        ' to it.
+        Assert.Equal(500.0, model.Form.matrices_a_caler_input_total_Origine(1))
+        Assert.Equal(270.0, model.Form.matrices_a_caler_input_total_Destination(1))
+    End Sub
+
+    <Fact>
+    Public Sub Zones_table_sums_the_matrix_of_each_scenario()
+        ' Scenario 2 reads matrix 2, horizon 2030: 600 cars from zone 1 to 2 instead of 300, and a
+        ' zone 99 that the network lacks.
+        Dim model As New Model(Sub(folder)
+                                   Dim data As String = Path.Combine(folder, "_in_traffic_model_data")
+                                   File.AppendAllText(Path.Combine(data, "parameters_csv", "scenarios_parameters.csv"), "matrix 2 horizon;2030" & vbCrLf)
+                                   Model.SetParameter(folder, "scenarios_parameters", 48, "1;;2;2")
+                                   Dim matrices As String = Path.Combine(data, "matrices")
+                                   Dim car As String = File.ReadAllText(Path.Combine(matrices, "mat_2025_car_hpm.csv")).Replace("300", "600").Replace(";;;1;2;3", ";;;1;2;3;99")
+                                   File.WriteAllText(Path.Combine(matrices, "mat_2030_car_hpm.csv"), car & ";99;;5;5;5;5" & vbCrLf)
+                                   File.Copy(Path.Combine(matrices, "mat_2025_truck_hpm.csv"), Path.Combine(matrices, "mat_2030_truck_hpm.csv"))
+                               End Sub)
+        model.Form.Button6.PerformClick()
+        Dim zones As String()() = model.Table("zones_results_TV_run_1.csv")
+        Assert.Equal({"1", "500", "270", "770", "800", "270", "1070"}, zones(1).Skip(1).ToArray())
+        Assert.Equal("800", Model.Cell(model.Table("scen2_net_closed_mat_2030_hpm_run1_TV.csv"), 25, "Flow_TV_all"))
+    End Sub
+
+    <Fact>
+    Public Sub Loaders_take_each_row_of_their_file()
+        ' Zones 7, 8 and 9 listed from the last with a blank line, a P&R row without a valid id,
+        ' categories 0 and 5 (no row) among the others, and link 5 without its length.
+        Dim model As New Model(Sub(folder)
+                                   Dim data As String = Path.Combine(folder, "_in_traffic_model_data")
+                                   File.WriteAllText(Path.Combine(data, "zones", "zones.csv"), "WKT;id;network_1;network_2" & vbCrLf & "POINT (2100 3100);9;12;12" & vbCrLf & vbCrLf & "POINT (2100 1900);8;12;12" & vbCrLf & "POINT (900 1900);7;12;12" & vbCrLf)
+                                   Dim poles As String = Path.Combine(data, "zones", "park_and_ride.csv")
+                                   File.WriteAllText(poles, File.ReadAllText(poles).Replace("POINT", "POINT (1000 1000);x;1;1" & vbCrLf & "POINT"))
+                                   File.AppendAllText(Path.Combine(data, "link_categories", "link_categories.csv"), "0;0;30;;500;5000" & vbCrLf & "13;0;30;;500;5000" & vbCrLf & "5;0;30;;500;5000" & vbCrLf)
+                                   For Each matrix As String In Directory.GetFiles(Path.Combine(data, "matrices"))
+                                       Dim lines As String() = File.ReadAllLines(matrix)
+                                       lines(1) = ";;;7;8;9"
+                                       For row As Integer = 3 To 5
+                                           lines(row) = ";" & (row + 4) & lines(row).Substring(2)
+                                       Next
+                                       File.WriteAllLines(matrix, lines)
+                                   Next
+                                   Dim network As String = Path.Combine(data, "network", "network.csv")
+                                   File.WriteAllText(network, File.ReadAllText(network).Replace(";5;;;500;", ";5;;;;"))
+                               End Sub)
+        Model.Click(model.Form.Button6)
+        Dim base As String()() = model.Table("scen1_net_base_mat_2025_hpm_run1_TV.csv")
+        Assert.Equal("500", Model.Cell(base, 1, "Flow_TV_all"))
+        Assert.Equal("500", Model.Cell(base, 3, "Flow_TV_all"))
+        Assert.Equal("40", Model.Cell(base, 21, "Class_truck"))
+        Assert.Equal({"POINT (900 1900)", "7", "500"}, model.Table("zones_results_TV_run_1.csv").First(Function(r) r(1) = "7").Take(3).ToArray())
+        ' 1.15 times the 500 m between its ends, 41 s at 50 km/h.
+        Dim copy As String = Directory.GetFiles(model.Results(), "saved_network*", SearchOption.AllDirectories).Single()
+        Assert.Equal("575", Model.Cell(File.ReadAllLines(copy).Select(Function(l) l.Split(";"c)).ToArray(), 5, "Longueur"))
+        Assert.Equal("41", Model.Cell(model.Table("links_results_run_1.csv"), 5, "Tps_s_1_base_2025"))
+        Assert.Equal(4, model.Form.row_max_category)
+        Assert.Equal(4, model.Form.row_de_la_id_category(13))
+        ' Junctions are counted by node row, as the delta drawing reads them.
+        Dim delta As String = Directory.GetFiles(Path.Combine(model.Folder, "_out_results_svg"), "*scen_2*node_load_differences.svg", SearchOption.AllDirectories).Single()
+        Assert.Equal(4, File.ReadAllLines(delta).Count(Function(l) l.EndsWith("%</text>")))
     End Sub
 
 End Class
