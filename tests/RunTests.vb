@@ -47,7 +47,8 @@ Public Class RunTests
         Dim drawings As String() = Directory.GetFiles(Path.Combine(model.Folder, "_out_results_svg"), "*.svg", SearchOption.AllDirectories)
         Assert.Equal(19, drawings.Length)
         Dim documents = drawings.Select(Function(d) Xml.Linq.XDocument.Load(d)).ToArray()
-        Dim uvp = documents(Array.FindIndex(drawings, Function(d) d.EndsWith("scen_1_net_base_mat_2025_hpm_truck_loads_traffic_conditions.svg")))
+        Dim drawing = Function(suffix As String) documents(Array.FindIndex(drawings, Function(d) d.EndsWith(suffix)))
+        Dim uvp = drawing("scen_1_net_base_mat_2025_hpm_truck_loads_traffic_conditions.svg")
         Dim base As String()() = model.Table("scen1_net_base_mat_2025_hpm_run1_TV.csv")
         ' A link's stroke is Fix(2 x uvp flow x one scale): both links must give the same scale.
         Dim lowest As Double = 0, highest As Double = 1
@@ -60,7 +61,6 @@ Public Class RunTests
             highest = Math.Min(highest, (width + 1) / (2 * flow))
         Next
         Assert.True(lowest < highest)
-        Dim drawing = Function(suffix As String) documents(Array.FindIndex(drawings, Function(d) d.EndsWith(suffix)))
         ' Both load drawings name the nodes and the zones.
         For Each loads As String In {"car", "truck"}
             Dim texts = drawing("scen_1_net_base_mat_2025_hpm_" & loads & "_loads_traffic_conditions.svg").Descendants().Where(Function(e) e.Name.LocalName = "text").Select(Function(e) e.Value)
@@ -201,8 +201,7 @@ Public Class OtherRunTests
         Assert.Equal("40", Model.Cell(base, 21, "Class_truck"))
         Assert.Equal({"POINT (900 1900)", "7", "500"}, model.Table("zones_results_TV_run_1.csv").First(Function(r) r(1) = "7").Take(3).ToArray())
         ' 1.15 times the 500 m between its ends, 41 s at 50 km/h.
-        Dim copy As String = Directory.GetFiles(model.Results(), "saved_network*", SearchOption.AllDirectories).Single()
-        Assert.Equal("575", Model.Cell(File.ReadAllLines(copy).Select(Function(l) l.Split(";"c)).ToArray(), 5, "Longueur"))
+        Assert.Equal("575", Model.Cell(model.Table("saved_network*.csv"), 5, "Longueur"))
         Assert.Equal("41", Model.Cell(model.Table("links_results_run_1.csv"), 5, "Tps_s_1_base_2025"))
         Assert.Equal(4, model.Form.row_max_category)
         Assert.Equal(4, model.Form.row_de_la_id_category(13))
