@@ -12,14 +12,14 @@ Partial Public Class Form1
             ' Attempt to delete.
             System.IO.File.Delete(fichier)
         End If
-        Dim objCrmStreamWriter As New StreamWriter(fichier)
+        Dim writer As New StreamWriter(fichier)
         ligne_as_string = "WKT;Link"
         For row_zone_depart = 1 To row_max_zone
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_depart) Then
                 ligne_as_string = ligne_as_string & ";" & "zone_" & noeud_id_de_la_zone_row_zone(row_zone_depart)
             End If
         Next
-        objCrmStreamWriter.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
 
         For row_link_i = 1 To row_max_link
             ligne_as_string = link_1_fixe(row_link_i).link_wkt_troncon_str
@@ -52,10 +52,10 @@ Partial Public Class Form1
                 End If
 
             Next
-            objCrmStreamWriter.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next
 
-        objCrmStreamWriter.Close()
+        writer.Close()
     End Sub
 
     ''' <summary>
@@ -67,14 +67,14 @@ Partial Public Class Form1
             ' Attempt to delete.
             System.IO.File.Delete(fichier)
         End If
-        Dim objCrmStreamWriter As New StreamWriter(fichier)
+        Dim writer As New StreamWriter(fichier)
         ligne_as_string = "WKT;Link"
         For row_zone_depart = 1 To row_max_zone
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_depart) Then
                 ligne_as_string = ligne_as_string & ";" & "zone_" & noeud_id_de_la_zone_row_zone(row_zone_depart)
             End If
         Next
-        objCrmStreamWriter.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
 
         For row_link_i = 1 To row_max_link
             ligne_as_string = link_1_fixe(row_link_i).link_wkt_troncon_str
@@ -98,10 +98,10 @@ Partial Public Class Form1
                 End If
 
             Next
-            objCrmStreamWriter.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next
 
-        objCrmStreamWriter.Close()
+        writer.Close()
     End Sub
 
 
@@ -113,14 +113,14 @@ Partial Public Class Form1
             ' Attempt to delete.
             System.IO.File.Delete(fichier)
         End If
-        Dim objCrmStreamWriter As New StreamWriter(fichier)
+        Dim writer As New StreamWriter(fichier)
         ligne_as_string = "WKT;Link"
         For row_zone_depart = 1 To row_max_zone
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_depart) Then
                 ligne_as_string = ligne_as_string & ";" & "zone_" & noeud_id_de_la_zone_row_zone(row_zone_depart)
             End If
         Next
-        objCrmStreamWriter.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
 
         For row_link_i = 1 To row_max_link
             ligne_as_string = link_1_fixe(row_link_i).link_wkt_troncon_str
@@ -160,10 +160,10 @@ Partial Public Class Form1
                 End If
 
             Next
-            objCrmStreamWriter.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next
 
-        objCrmStreamWriter.Close()
+        writer.Close()
     End Sub
 
     ''' <summary>
@@ -183,10 +183,10 @@ Partial Public Class Form1
         ' looks them up again. When both flows are zero or less, the old file is deleted and no
         ' new one is written.
         If debits_tv_link(scenario_i, 0, Me.zone(zone).row_troncon_partant) > 0 Or debits_tv_link(scenario_i, 0, Me.zone(zone).row_troncon_arrivant) > 0 Then
-            Dim objCrmStreamWriter As New StreamWriter(fichier)
+            Dim writer As New StreamWriter(fichier)
             ligne_as_string = "WKT;Link"
             ligne_as_string = ligne_as_string & ";" & "Debit"
-            objCrmStreamWriter.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
 
             For row_link_i = 1 To row_max_link
                 il_faut_ecrire_la_ligne = False
@@ -229,12 +229,12 @@ Partial Public Class Form1
                 ' Links whose summed value is not above zero are left out, so this file, unlike
                 ' the other link files, does not have one row per link.
                 If il_faut_ecrire_la_ligne = True Then
-                    objCrmStreamWriter.WriteLine(ligne_as_string)
+                    writer.WriteLine(ligne_as_string)
                 End If
 
             Next
 
-            objCrmStreamWriter.Close()
+            writer.Close()
         End If
     End Sub
 
@@ -248,7 +248,7 @@ Partial Public Class Form1
             ' Attempt to delete.
             System.IO.File.Delete(fichier)
         End If
-        Dim objCrmStreamWriter As New StreamWriter(fichier)
+        Dim writer As New StreamWriter(fichier)
         ligne_as_string = "WKT;row"
         ligne_as_string = ligne_as_string & ";flow_uvp_pce"
         ligne_as_string = ligne_as_string & ";Charge_uvp"
@@ -257,7 +257,7 @@ Partial Public Class Form1
         ligne_as_string = ligne_as_string & ";D_blue"
         ligne_as_string = ligne_as_string & ";D_plus_pc"
         ligne_as_string = ligne_as_string & ";D_minus_pc"
-        objCrmStreamWriter.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
 
         For row_link_i = 1 To row_max_link
             If link_1_fixe(row_link_i).connecte_une_zone = False Then
@@ -335,13 +335,13 @@ Partial Public Class Form1
                         ligne_as_string = ligne_as_string & ";" & ""
                     End If
 
-                    objCrmStreamWriter.WriteLine(ligne_as_string)
+                    writer.WriteLine(ligne_as_string)
                 End If
             End If
 
         Next
 
-        objCrmStreamWriter.Close()
+        writer.Close()
     End Sub
 
     ''' <summary>
@@ -354,19 +354,19 @@ Partial Public Class Form1
             ' Attempt to delete.
             System.IO.File.Delete(fichier)
         End If
-        Dim objCrmStreamWriter As New StreamWriter(fichier)
+        Dim writer As New StreamWriter(fichier)
         ligne_as_string = "WKT;Id"
         ' scenario_i is a form field; after these loops it holds nbre_de_scenarios + 1, so it must
         ' be set again before any per-scenario writer is called.
         For scenario_i = 1 To nbre_de_scenarios
-            pipo_string = "E" & periode_hpm_hps_jo_as_string & "_" & nom_horizon_mat_as_string(scenario_i)
-            ligne_as_string = ligne_as_string & ";" & pipo_string
-            pipo_string = "A" & periode_hpm_hps_jo_as_string & "_" & nom_horizon_mat_as_string(scenario_i)
-            ligne_as_string = ligne_as_string & ";" & pipo_string
-            pipo_string = "T" & periode_hpm_hps_jo_as_string & "_" & nom_horizon_mat_as_string(scenario_i)
-            ligne_as_string = ligne_as_string & ";" & pipo_string
+            entete_de_colonne = "E" & periode_hpm_hps_jo_as_string & "_" & nom_horizon_mat_as_string(scenario_i)
+            ligne_as_string = ligne_as_string & ";" & entete_de_colonne
+            entete_de_colonne = "A" & periode_hpm_hps_jo_as_string & "_" & nom_horizon_mat_as_string(scenario_i)
+            ligne_as_string = ligne_as_string & ";" & entete_de_colonne
+            entete_de_colonne = "T" & periode_hpm_hps_jo_as_string & "_" & nom_horizon_mat_as_string(scenario_i)
+            ligne_as_string = ligne_as_string & ";" & entete_de_colonne
         Next
-        objCrmStreamWriter.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
 
         For row_zone_depart = 1 To row_max_zone
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_depart) Then
@@ -394,11 +394,11 @@ Partial Public Class Form1
                     pipotage_double_4 = pipotage_double_1 + pipotage_double_2
                     ligne_as_string = ligne_as_string & ";" & CInt(pipotage_double_4)
                 Next
-                objCrmStreamWriter.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next
 
-        objCrmStreamWriter.Close()
+        writer.Close()
 
     End Sub
 
@@ -411,9 +411,9 @@ Partial Public Class Form1
             ' Attempt to delete.
             System.IO.File.Delete(fichier)
         End If
-        Dim objCrmStreamWriter As New StreamWriter(fichier)
+        Dim writer As New StreamWriter(fichier)
         ligne_as_string = "WKT;zone_O;zone_D;flow"
-        objCrmStreamWriter.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
         For row_zone_depart = 1 To row_max_zone
             For row_zone_arrivee = 1 To row_max_zone
                 If matrices_type_veh_input(num_matrice_trips_i, row_zone_depart, row_zone_arrivee) > 0 Then
@@ -425,12 +425,12 @@ Partial Public Class Form1
                         ' semicolon separator keeps in one field.
                         ligne_as_string = ligne_as_string & ";" & matrices_type_veh_input(num_matrice_trips_i, row_zone_depart, row_zone_arrivee)
                     End If
-                    objCrmStreamWriter.WriteLine(ligne_as_string)
+                    writer.WriteLine(ligne_as_string)
                 End If
             Next
         Next
 
-        objCrmStreamWriter.Close()
+        writer.Close()
     End Sub
 
 End Class

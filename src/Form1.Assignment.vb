@@ -43,16 +43,16 @@ Partial Public Class Form1
         Next
 
         ' Only matrices flagged as existing count toward the start test.
-        pipa_dble = 0
+        flux_total_des_matrices_a_affecter_dble = 0
         For num_matrice_trips_i = 1 To nbr_of_matrices_trips_input_utilisees
             If type_input_trips_mode(num_matrice_trips_i).la_matrice_existe Then
-                pipa_dble += total_flux_matrice_restant_a_affecter_apres_l_iteration_pour_type_veh_input(num_matrice_trips_i)
+                flux_total_des_matrices_a_affecter_dble += total_flux_matrice_restant_a_affecter_apres_l_iteration_pour_type_veh_input(num_matrice_trips_i)
             End If
         Next
 
         ' When the matrices hold no trips, no pass runs, so no loaded times are computed and
         ' nothing is loaded.
-        If pipa_dble > 0 Then
+        If flux_total_des_matrices_a_affecter_dble > 0 Then
             iteration_i = 0
             Affichage_verbose_log_fenetre_log_retour_ligne(True, True, False, "Matrices n° : ")
             ' The body always runs at least once. Looping stops when no more than 0.1 trip is left
@@ -66,7 +66,7 @@ Partial Public Class Form1
                 Calcul_des_tps_parcours_trafic_en_charge_du_troncon_en_s()
 
                 For num_matrice_trips_i = 1 To nbr_of_matrices_trips_input_utilisees
-                    ' The file check applies here but not when pipa_dble is summed. A matrix
+                    ' The file check applies here but not when flux_total_des_matrices_a_affecter_dble is summed. A matrix
                     ' flagged as existing but without its file can still start the passes, yet it
                     ' never adds to the stop total.
                     If type_input_trips_mode(num_matrice_trips_i).la_matrice_existe AndAlso le_fichier_matrice_existe(num_matrice_trips_i) Then

@@ -123,7 +123,7 @@ Boucle_recalage:
                                 ' The first try lowers the cell and the second, reached through
                                 ' the GoTo below, raises it. Each try is tested and kept on its
                                 ' own.
-                                pipo_1 = 1
+                                config_de_retouche = 1
 
 Deuxieme_config_de_calcul_de_retouche:
 
@@ -132,12 +132,12 @@ Deuxieme_config_de_calcul_de_retouche:
                                 ' of it, so every link flow of this OD moves by the same share.
                                 ' Example: cell 100 gives step 10 and coefficient -0.1, cutting
                                 ' the cell to 90.
-                                If pipo_1 = 1 Then coeff_d_augmentation_de_l_OD_1 = -1.0# * valeur_a_troquer / matrices_type_veh_input_calee(i, j)
+                                If config_de_retouche = 1 Then coeff_d_augmentation_de_l_OD_1 = -1.0# * valeur_a_troquer / matrices_type_veh_input_calee(i, j)
 
                                 ' The second try starts from the cell as the first try left it.
                                 ' Example: if 100 was cut to 90, the step becomes about 9.49 and
                                 ' the raise would bring it to about 99.49.
-                                If pipo_1 = 2 Then coeff_d_augmentation_de_l_OD_1 = valeur_a_troquer / matrices_type_veh_input_calee(i, j)
+                                If config_de_retouche = 2 Then coeff_d_augmentation_de_l_OD_1 = valeur_a_troquer / matrices_type_veh_input_calee(i, j)
 
                                 nbre_pts_de_calage_concernes_par_l_OD_1 = 0
                                 somme_des_ecarts_au_carre_avant = 0.0#
@@ -193,9 +193,9 @@ Deuxieme_config_de_calcul_de_retouche:
                                     Next
                                 End If
 
-                                pipo_1 = pipo_1 + 1
+                                config_de_retouche = config_de_retouche + 1
 
-                                If pipo_1 <= 2 Then
+                                If config_de_retouche <= 2 Then
                                     GoTo Deuxieme_config_de_calcul_de_retouche
                                 End If
 

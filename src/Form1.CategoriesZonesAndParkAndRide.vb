@@ -166,15 +166,15 @@ Partial Public Class Form1
         ' EMPTY in the WKT column only raises a warning. The row is still counted and read if
         ' column 2 has an id.
         For ligne_en_cours = 2 To nbre_max_de_noeuds
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)) Then
-                If contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1).Contains("EMPTY") Then
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_zone_wkt)) Then
+                If contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_zone_wkt).Contains("EMPTY") Then
                     Proc_warning_non_critical_without_termination("La ligne " & ligne_en_cours & " du fichier contient un noeud zone EMPTY")
                 End If
             End If
         Next
 
         For ligne_en_cours = 2 To nbre_max_de_noeuds   ' on cherche tous les noeuds zones dans la colonne 2
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) Then
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_zone_QGis)) Then
                 row_max_zone = row_max_zone + 1
             End If
         Next
@@ -220,9 +220,9 @@ Partial Public Class Form1
         For row_i_zone = 1 To row_max_zone
             Do
                 ligne_en_cours = ligne_en_cours + 1
-            Loop Until Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2))
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) Then
-                zone(row_i_zone).id_zone = CType(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2), Integer)
+            Loop Until Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_zone_QGis))
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_zone_QGis)) Then
+                zone(row_i_zone).id_zone = CType(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_zone_QGis), Integer)
                 noeud_id_de_la_zone_row_zone(row_i_zone) = zone(row_i_zone).id_zone
                 noeud_row_de_la_zone_row_zone(row_i_zone) = row_i_zone
                 If zone(row_i_zone).id_zone > id_max_zone Then
@@ -231,8 +231,8 @@ Partial Public Class Form1
                 zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_i_zone) = True
 
                 ' Reading coordinates
-                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)) Then
-                    coordonnees_du_point_en_cours_as_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)
+                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_zone_wkt)) Then
+                    coordonnees_du_point_en_cours_as_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_zone_wkt)
                     coordonnees_du_point_en_cours_as_string = Epure_la_string_WKT_des_points_marche_avec_open_office_ou_libre_office_avec_et_ss_guillemet(coordonnees_du_point_en_cours_as_string)
                     coordonnees_du_point_en_cours_as_string = Supprime_les_decimales_de_la_coordonnee_en_chaine(coordonnees_du_point_en_cours_as_string)
 
@@ -267,15 +267,15 @@ Partial Public Class Form1
                     ' minus 1. For example, a first network column of 5 and reseau_num 3 give
                     ' column 7.
                     If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, num_colonne_du_premier_reseau_dans_fichier_zone - 1 + reseau_num(scenario_i))) Then
-                        mystring = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, num_colonne_du_premier_reseau_dans_fichier_zone - 1 + reseau_num(scenario_i))
+                        chaine_sub_modes_de_la_cellule = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, num_colonne_du_premier_reseau_dans_fichier_zone - 1 + reseau_num(scenario_i))
 
                         ' Each character of the cell is read as one mode digit, so "13" opens
                         ' modes 1 and 3. Only modes 1 to 9 can be written this way. A digit of 0
                         ' or above nbr_of_sub_parent_modes matches nothing, and a non-digit
                         ' character makes CType throw.
-                        For oulipoupo = 0 To mystring.Length - 1
+                        For compteur = 0 To chaine_sub_modes_de_la_cellule.Length - 1
                             For type_sub_parent_i = 1 To nbr_of_sub_parent_modes
-                                If CType(mystring(oulipoupo).ToString, Integer) = type_sub_parent_i Then
+                                If CType(chaine_sub_modes_de_la_cellule(compteur).ToString, Integer) = type_sub_parent_i Then
                                     zone_ouverte_au_mode(scenario_i, row_i_zone, type_sub_parent_i) = True
                                 End If
                             Next
@@ -339,8 +339,8 @@ Partial Public Class Form1
         ' vérif des données
         row_max_pole_correspondance = 0
         For ligne_en_cours = 2 To nbre_max_de_noeuds   ' on cherche tous les poles d echanges
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)) Then
-                If contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1).Contains("EMPTY") Then
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_noeud_correspondance_wkt)) Then
+                If contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_noeud_correspondance_wkt).Contains("EMPTY") Then
                     Proc_warning_non_critical_without_termination("La ligne " & ligne_en_cours & " du fichier contient un noeud pole d echange EMPTY")
                 End If
             End If
@@ -348,9 +348,9 @@ Partial Public Class Form1
 
 
         For ligne_en_cours = 2 To nbre_max_de_noeuds   ' on cherche tous les poles de correspo dans la colonne 2
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) Then
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_noeud_correspondance_QGis)) Then
                 ' Rows whose id is not a strictly positive integer are not counted.
-                If Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) Then
+                If Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_noeud_correspondance_QGis)) Then
                     row_max_pole_correspondance = row_max_pole_correspondance + 1
                 End If
             End If
@@ -377,9 +377,9 @@ Partial Public Class Form1
         For row_i_pole_correspondance = 1 To row_max_pole_correspondance
             Do
                 ligne_en_cours = ligne_en_cours + 1
-            Loop Until Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2))
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) Then
-                pole_d_echange(row_i_pole_correspondance).id_pole_d_echange = CType(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2), Integer)
+            Loop Until Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_noeud_correspondance_QGis))
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_noeud_correspondance_QGis)) Then
+                pole_d_echange(row_i_pole_correspondance).id_pole_d_echange = CType(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_num_noeud_correspondance_QGis), Integer)
 
 
                 If pole_d_echange(row_i_pole_correspondance).id_pole_d_echange > id_max_pole_d_echange Then
@@ -387,8 +387,8 @@ Partial Public Class Form1
                 End If
 
                 ' Reading coordinates
-                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)) Then
-                    coordonnees_du_point_en_cours_as_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)
+                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_noeud_correspondance_wkt)) Then
+                    coordonnees_du_point_en_cours_as_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_noeud_correspondance_wkt)
                     coordonnees_du_point_en_cours_as_string = Epure_la_string_WKT_des_points_marche_avec_open_office_ou_libre_office_avec_et_ss_guillemet(coordonnees_du_point_en_cours_as_string)
                     coordonnees_du_point_en_cours_as_string = Supprime_les_decimales_de_la_coordonnee_en_chaine(coordonnees_du_point_en_cours_as_string)
 

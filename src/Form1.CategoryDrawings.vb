@@ -16,8 +16,8 @@ Partial Public Class Form1
 
     Public Sub Dessin_du_reseau_avec_categories_des_noeuds_et_troncons_et_grille(ByVal fichier As String)
         If File.Exists(fichier) Then File.Delete(fichier)
-        Dim fichier_random As New StreamWriter(fichier)
-        En_tete_du_fichier_svg_inkscape(fichier_random, fichier)
+        Dim writer As New StreamWriter(fichier)
+        En_tete_du_fichier_svg_inkscape(writer, fichier)
 
 
 #Region " Dessin de la grille "
@@ -29,7 +29,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=""" & CStr(cadre_reseau_x1_egal_0) & """ y1=""" & CStr(ordonnee_ligne) & """"
             ligne_as_string = ligne_as_string & " x2=""" & CStr(cadre_reseau_x2_positif) & """ y2=""" & CStr(ordonnee_ligne) & """"
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""silver"" stroke-width=""1px"" stroke-linecap=""butt""/>"
-            fichier_random.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             ordonnee_ligne = ordonnee_ligne + 100
         Loop While ordonnee_ligne <= cadre_reseau_y2_positif
 
@@ -39,7 +39,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=""" & CStr(abscisse_ligne) & """ y1=""" & CStr(cadre_reseau_y1_egal_0) & """"
             ligne_as_string = ligne_as_string & " x2=""" & CStr(abscisse_ligne) & """ y2=""" & CStr(cadre_reseau_y2_positif) & """"
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""silver"" stroke-width=""1px"" stroke-linecap=""butt""/>"
-            fichier_random.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             abscisse_ligne = abscisse_ligne + 100
         Loop While abscisse_ligne <= cadre_reseau_x2_positif
 
@@ -51,7 +51,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=""" & CStr(cadre_reseau_x1_egal_0) & """ y1=""" & CStr(ordonnee_ligne) & """"
             ligne_as_string = ligne_as_string & " x2=""" & CStr(cadre_reseau_x2_positif) & """ y2=""" & CStr(ordonnee_ligne) & """"
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""silver"" stroke-width=""5px"" stroke-linecap=""butt""/>"
-            fichier_random.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             ordonnee_ligne = ordonnee_ligne + 500
         Loop While ordonnee_ligne <= cadre_reseau_y2_positif
 
@@ -61,7 +61,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=""" & CStr(abscisse_ligne) & """ y1=""" & CStr(cadre_reseau_y1_egal_0) & """"
             ligne_as_string = ligne_as_string & " x2=""" & CStr(abscisse_ligne) & """ y2=""" & CStr(cadre_reseau_y2_positif) & """"
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""silver"" stroke-width=""5px"" stroke-linecap=""butt""/>"
-            fichier_random.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             abscisse_ligne = abscisse_ligne + 500
         Loop While abscisse_ligne <= cadre_reseau_x2_positif
 #End Region
@@ -112,7 +112,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=""" & CStr(CInt(Fix(x1))) & """ y1=""" & CStr(CInt(Fix(y1))) & """"
             ligne_as_string = ligne_as_string & " x2=""" & CStr(CInt(Fix(x2))) & """ y2=""" & CStr(CInt(Fix(y2))) & """"
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & CStr(2 * demi_largeur_trait_dbl) & "px"" stroke-linecap=""butt""/>"
-            fichier_random.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next i
 
         ' The half-width constants double as text sizes: labels here use 20 px.
@@ -147,7 +147,7 @@ Partial Public Class Form1
             ligne_as_string = "<text x=""" & CStr(CInt(coord_x)) & """ y=""" & CStr(CInt(coord_y)) & """ stroke=""red"" font-size=""" & CStr(taille_texte) & "px"">"
             ligne_as_string = ligne_as_string & CStr(link_1_fixe(i).row_category)
             ligne_as_string = ligne_as_string & "</text>"
-            fichier_random.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next i
 #End Region
 
@@ -178,7 +178,7 @@ Partial Public Class Form1
                 ligne_as_string = "<rect width=""" & CStr(2 * demi_largeur_du_noeud) & """ height=""" & CStr(2 * demi_largeur_du_noeud) & """"
                 ligne_as_string = ligne_as_string & " x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage - demi_largeur_du_noeud) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage - demi_largeur_du_noeud) & """"
                 ligne_as_string = ligne_as_string & " fill=""" & couleur_du_noeud & """/>"
-                fichier_random.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next id
 
@@ -189,7 +189,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte_numero_noeud) & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
-                fichier_random.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next id
 #End Region
@@ -205,13 +205,13 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte) & "px"">"
                 ligne_as_string = ligne_as_string & "Zone " & j
                 ligne_as_string = ligne_as_string & "</text>"
-                fichier_random.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next j
         ' Closes the svg element, so nothing may be written after it.
         ligne_as_string = "</svg>"
-        fichier_random.WriteLine(ligne_as_string)
-        fichier_random.Close()
+        writer.WriteLine(ligne_as_string)
+        writer.Close()
     End Sub
 
     Public Sub Dessin_du_reseau_avec_categorie_des_troncons(ByVal fichier As String)
@@ -222,8 +222,8 @@ Partial Public Class Form1
 
 
         If File.Exists(fichier) Then File.Delete(fichier)
-        Dim fichier_random As New StreamWriter(fichier)
-        En_tete_du_fichier_svg_inkscape(fichier_random, fichier)
+        Dim writer As New StreamWriter(fichier)
+        En_tete_du_fichier_svg_inkscape(writer, fichier)
         For i = 1 To row_max_link '===================== Dessin des links, trait colore selon la categorie
             If Not link_1_fixe(i).connecte_une_zone Then
                 pippox_double = link_1_fixe(i).capacity * coeff_largeur_trait_troncons_dbl
@@ -332,7 +332,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=""" & CStr(CInt(Fix(x1))) & """ y1=""" & CStr(CInt(Fix(y1))) & """"
             ligne_as_string = ligne_as_string & " x2=""" & CStr(CInt(Fix(x2))) & """ y2=""" & CStr(CInt(Fix(y2))) & """"
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & CStr(CInt(2 * demi_largeur_trait_dbl)) & "px"" stroke-linecap=""butt""/>"
-            fichier_random.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next i
 
         taille_texte = demi_largeur_19
@@ -373,7 +373,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=""" & CStr(CInt(coord_x)) & """ y=""" & CStr(CInt(coord_y)) & """ stroke=""red"" font-size=""" & CStr(taille_texte) & "px"">"
                 ligne_as_string = ligne_as_string & CStr(pipo_int_2)
                 ligne_as_string = ligne_as_string & "</text>"
-                fichier_random.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next i
 
@@ -392,7 +392,7 @@ Partial Public Class Form1
                 ligne_as_string = "<rect width=""" & CStr(2 * demi_largeur_du_noeud) & """ height=""" & CStr(2 * demi_largeur_du_noeud) & """"
                 ligne_as_string = ligne_as_string & " x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage - demi_largeur_du_noeud) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage - demi_largeur_du_noeud) & """"
                 ligne_as_string = ligne_as_string & " fill=""" & couleur_du_noeud & """/>"
-                fichier_random.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next id
 
@@ -401,7 +401,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte_numero_noeud) & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
-                fichier_random.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next id
         taille_texte = demi_largeur_17
@@ -411,12 +411,12 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte) & "px"">"
                 ligne_as_string = ligne_as_string & "Zone " & j
                 ligne_as_string = ligne_as_string & "</text>"
-                fichier_random.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next j
         ligne_as_string = "</svg>"
-        fichier_random.WriteLine(ligne_as_string)
-        fichier_random.Close()
+        writer.WriteLine(ligne_as_string)
+        writer.Close()
     End Sub
 
 #End Region

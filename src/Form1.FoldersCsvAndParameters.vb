@@ -525,7 +525,7 @@ Partial Public Class Form1
         ' from 0 to 9 in order. 21 passes remove at least 21 decimals, then the dot goes. The
         ' result is truncated, e.g. "651234.75" becomes "651234.5", then "651234.", then "651234".
         ' Every "." in the string is treated this way.
-        oulipoupo = 1
+        compteur = 1
 
         Do
 
@@ -540,9 +540,9 @@ Partial Public Class Form1
             ma_coordonnee_xy_en_string = ma_coordonnee_xy_en_string.Replace(".8", ".")
             ma_coordonnee_xy_en_string = ma_coordonnee_xy_en_string.Replace(".9", ".")
 
-            oulipoupo += 1
+            compteur += 1
 
-        Loop Until oulipoupo > 22
+        Loop Until compteur > 22
 
         Supprime_les_decimales_de_la_coordonnee_en_chaine = ma_coordonnee_xy_en_string.Replace(".", "")
 

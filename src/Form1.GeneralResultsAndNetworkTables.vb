@@ -128,8 +128,8 @@ Partial Public Class Form1
         For scenario_i = 1 To nbre_de_scenarios
             ' For scenario 2 with network "A" and matrix "B" this gives "_sce_2_res_A_mat_B".
             ' reseau_nom and nom_horizon_mat_as_string need an entry for every scenario from 1 up.
-            pipo_string = "_sce_" + CStr(scenario_i) + "_res_" + reseau_nom(scenario_i) + "_mat_" + nom_horizon_mat_as_string(scenario_i)
-            ligne_as_string = ligne_as_string & ";" & pipo_string
+            entete_de_colonne = "_sce_" + CStr(scenario_i) + "_res_" + reseau_nom(scenario_i) + "_mat_" + nom_horizon_mat_as_string(scenario_i)
+            ligne_as_string = ligne_as_string & ";" & entete_de_colonne
         Next
         sw.WriteLine(ligne_as_string)
 

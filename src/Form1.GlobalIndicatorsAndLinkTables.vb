@@ -116,12 +116,12 @@ Partial Public Class Form1
         For scenario_i = 1 To nbre_de_scenarios
             ' The suffix makes column names differ by scenario. For example, scenario 2 with
             ' network "R1" and horizon "H1" gives "Debit_2_R1_H1".
-            pipo_string = "_" & scenario_i & "_" & reseau_nom(scenario_i) & "_" & nom_horizon_mat_as_string(scenario_i)
+            entete_de_colonne = "_" & scenario_i & "_" & reseau_nom(scenario_i) & "_" & nom_horizon_mat_as_string(scenario_i)
 
-            ligne_as_string = ligne_as_string & ";Debit" & pipo_string
-            ligne_as_string = ligne_as_string & ";Ch" & pipo_string
-            ligne_as_string = ligne_as_string & ";Tps_s" & pipo_string
-            ligne_as_string = ligne_as_string & ";Vit_kmh" & pipo_string
+            ligne_as_string = ligne_as_string & ";Debit" & entete_de_colonne
+            ligne_as_string = ligne_as_string & ";Ch" & entete_de_colonne
+            ligne_as_string = ligne_as_string & ";Tps_s" & entete_de_colonne
+            ligne_as_string = ligne_as_string & ";Vit_kmh" & entete_de_colonne
         Next scenario_i
 
         ecriture.WriteLine(ligne_as_string)
@@ -293,7 +293,7 @@ Partial Public Class Form1
                     End If
                 End If
             Next
-            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & CInt(pipo_int_2) Else ligne_as_string = ligne_as_string & ";" & ""
+            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & pipo_int_2 Else ligne_as_string = ligne_as_string & ";" & ""
 
 
             pipo_int_2 = 0
@@ -304,7 +304,7 @@ Partial Public Class Form1
                     End If
                 End If
             Next
-            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & CInt(pipo_int_2) Else ligne_as_string = ligne_as_string & ";" & ""
+            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & pipo_int_2 Else ligne_as_string = ligne_as_string & ";" & ""
 
 
 
@@ -316,7 +316,7 @@ Partial Public Class Form1
                     End If
                 End If
             Next
-            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & CInt(pipo_int_2) Else ligne_as_string = ligne_as_string & ";" & ""
+            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & pipo_int_2 Else ligne_as_string = ligne_as_string & ";" & ""
 
             pipo_int_2 = 0
             For submode_base_bis = 1 To nbr_of_sub_parent_modes
@@ -326,7 +326,7 @@ Partial Public Class Form1
                     End If
                 End If
             Next
-            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & CInt(pipo_int_2) Else ligne_as_string = ligne_as_string & ";" & ""
+            If pipo_int_2 > 0 Then ligne_as_string = ligne_as_string & ";" & pipo_int_2 Else ligne_as_string = ligne_as_string & ";" & ""
 
 
             ' One field per submode, in the same order as the Mat_ header columns.

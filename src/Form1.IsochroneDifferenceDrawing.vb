@@ -11,9 +11,9 @@ Partial Public Class Form1
 			System.IO.File.Delete(fichier)
 		End If
 
-		Dim csvClass4 As New System.IO.StreamWriter(fichier)
+		Dim writer As New System.IO.StreamWriter(fichier)
 
-		En_tete_du_fichier_svg_inkscape(csvClass4, fichier)
+		En_tete_du_fichier_svg_inkscape(writer, fichier)
 		'
 		'=========================================================================================================
 		' Dessin du repère. EN HAUT. Pour que toutes les annotation sur le graphe y soient en dessous
@@ -61,7 +61,7 @@ Partial Public Class Form1
 			ligne_as_string = ligne_as_string + " x1=" & """" & CInt(Fix(x1)) & """" & " y1=" & """" & CInt(Fix(y1)) & """"
 			ligne_as_string = ligne_as_string + " x2=" & """" & CInt(Fix(x2)) & """" & " y2=" & """" & CInt(Fix(y2)) & """"
 			ligne_as_string = ligne_as_string + " fill=" & """" & "none" & """" & " stroke=" & """" & couleur_trait & """" & " stroke-width=" & """" & 2 * demi_largeur_trait_dbl & "px" & """" & " stroke-linecap=" & """" & "butt" & """" & "/>"
-			csvClass4.WriteLine(ligne_as_string)
+			writer.WriteLine(ligne_as_string)
 		Next i
 
 		'=========================================================================================================
@@ -110,7 +110,7 @@ Partial Public Class Form1
 				ligne_as_string = ligne_as_string + " x1=" & """" & CInt(Fix(x1)) & """" & " y1=" & """" & CInt(Fix(y1)) & """"
 				ligne_as_string = ligne_as_string + " x2=" & """" & CInt(Fix(x2)) & """" & " y2=" & """" & CInt(Fix(y2)) & """"
 				ligne_as_string = ligne_as_string + " fill=" & """" & "none" & """" & " stroke=" & """" & couleur_trait & """" & " stroke-width=" & """" & CInt(Fix(2 * demi_largeur_trait_dbl)) & "px" & """" & " stroke-linecap=" & """" & "butt" & """" & "/>"
-				csvClass4.WriteLine(ligne_as_string)
+				writer.WriteLine(ligne_as_string)
 			End If
 		Next i
 
@@ -182,7 +182,7 @@ Partial Public Class Form1
 				ligne_as_string = ligne_as_string & """" & "M " & x2 & "," & y2
 				ligne_as_string = ligne_as_string & " L " & x1 & "," & y1 & """"
 				ligne_as_string = ligne_as_string & " fill=" & """" & "none" & """" & " stroke=" & """" & couleur_trait & """" & " stroke-width=" & """" & CInt(Fix(2 * demi_largeur_trait_dbl)) & "px" & """" & " stroke-linecap=" & """" & "butt" & """" & "/>"
-				csvClass4.WriteLine(ligne_as_string)
+				writer.WriteLine(ligne_as_string)
 			End If
 		Next i
 
@@ -254,20 +254,20 @@ Partial Public Class Form1
 					' space before non-negative numbers, so 65 s renders as " 1m0 5" and 75 s as "
 					' 1m 15".
 					If pipo_double_2 = 0 Then
-						pipo_str_1 = Str(pipo_double_3)
+						duree_en_texte = Str(pipo_double_3)
 					Else
 						If pipo_double_1 >= 0 Then
 							If pipo_double_3 < 10 Then
-								pipo_str_1 = Str(pipo_double_2) + "m" + "0" + Str(pipo_double_3)
+								duree_en_texte = Str(pipo_double_2) + "m" + "0" + Str(pipo_double_3)
 							Else
-								pipo_str_1 = Str(pipo_double_2) + "m" + Str(pipo_double_3)
+								duree_en_texte = Str(pipo_double_2) + "m" + Str(pipo_double_3)
 							End If
 						End If
 						If pipo_double_1 < 0 Then
 							If pipo_double_3 > -10 Then
-								pipo_str_1 = Str(pipo_double_2) + "m" + "0" + Str(-pipo_double_3)
+								duree_en_texte = Str(pipo_double_2) + "m" + "0" + Str(-pipo_double_3)
 							Else
-								pipo_str_1 = Str(pipo_double_2) + "m" + Str(-pipo_double_3)
+								duree_en_texte = Str(pipo_double_2) + "m" + Str(-pipo_double_3)
 							End If
 						End If
 					End If
@@ -285,9 +285,9 @@ Partial Public Class Form1
 					' startOffset 50% centres the label along the path it refers to.
 					ligne_as_string = ligne_as_string + ">" & "<textPath xlink:href=" & """" & "#" & i & """" & " startOffset=" & """" & "50%" & """" + ">"
 
-					ligne_as_string = ligne_as_string + pipo_str_1 & ""
+					ligne_as_string = ligne_as_string + duree_en_texte & ""
 					ligne_as_string = ligne_as_string + "</textPath></text>"
-					csvClass4.WriteLine(ligne_as_string)
+					writer.WriteLine(ligne_as_string)
 				End If
 
 			End If
@@ -320,7 +320,7 @@ Partial Public Class Form1
 				 "width=" & """" & (2 * demi_largeur_du_noeud) & """" & " height=" & """" & (2 * demi_largeur_du_noeud) & """" & _
 				 " x=" & """" & (noeud(row_noeud_du_id_noeud(id)).x_pour_affichage - demi_largeur_du_noeud) & """" & " y=" & """" & (noeud(row_noeud_du_id_noeud(id)).y_pour_affichage - demi_largeur_du_noeud) & """" & _
 				 " fill=" & """" & couleur_du_noeud & """" & "/>"
-				csvClass4.WriteLine(ligne_as_string)
+				writer.WriteLine(ligne_as_string)
 			End If
 
 		Next id
@@ -337,20 +337,20 @@ Partial Public Class Form1
 				pipo_double_3 = pipo_double_1 - 60 * pipo_double_2
 				pipo_double_3 = System.Math.Truncate(pipo_double_3)
 				If pipo_double_2 = 0 Then
-					pipo_str_1 = Str(pipo_double_3)
+					duree_en_texte = Str(pipo_double_3)
 				Else
 					If pipo_double_1 >= 0 Then
 						If pipo_double_3 < 10 Then
-							pipo_str_1 = Str(pipo_double_2) + "m" + "0" + Str(pipo_double_3)
+							duree_en_texte = Str(pipo_double_2) + "m" + "0" + Str(pipo_double_3)
 						Else
-							pipo_str_1 = Str(pipo_double_2) + "m" + Str(pipo_double_3)
+							duree_en_texte = Str(pipo_double_2) + "m" + Str(pipo_double_3)
 						End If
 					End If
 					If pipo_double_1 < 0 Then
 						If pipo_double_3 > -10 Then
-							pipo_str_1 = Str(pipo_double_2) + "m" + "0" + Str(-pipo_double_3)
+							duree_en_texte = Str(pipo_double_2) + "m" + "0" + Str(-pipo_double_3)
 						Else
-							pipo_str_1 = Str(pipo_double_2) + "m" + Str(-pipo_double_3)
+							duree_en_texte = Str(pipo_double_2) + "m" + Str(-pipo_double_3)
 						End If
 					End If
 				End If
@@ -362,9 +362,9 @@ Partial Public Class Form1
 				Else
 					ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 10 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + demi_largeur_4 & """" + " stroke=" & """" & "grey" & """" + " font-size=" & """" & taille_texte_numero_noeud + 15 & "px" & """" + ">"
 				End If
-				ligne_as_string = ligne_as_string + pipo_str_1 & ""
+				ligne_as_string = ligne_as_string + duree_en_texte & ""
 				ligne_as_string = ligne_as_string + "</text>"
-				csvClass4.WriteLine(ligne_as_string)
+				writer.WriteLine(ligne_as_string)
 			End If
 		Next row_i_noeud
 
@@ -378,7 +378,7 @@ Partial Public Class Form1
 				ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + demi_largeur_17 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + demi_largeur_4 & """" + " stroke=" & """" & "lightgrey" & """" + " font-size=" & """" & taille_texte & "px" & """" + ">"
 				ligne_as_string = ligne_as_string + "Zone " & j & ""
 				ligne_as_string = ligne_as_string + "</text>"
-				csvClass4.WriteLine(ligne_as_string)
+				writer.WriteLine(ligne_as_string)
 			End If
 		Next j
 
@@ -386,8 +386,8 @@ Partial Public Class Form1
 		' order of the passes sets what is visible.
 		ligne_as_string = "</svg>"
 
-		csvClass4.WriteLine(ligne_as_string)
-		csvClass4.Close()
+		writer.WriteLine(ligne_as_string)
+		writer.Close()
 
 	End Sub
 End Class

@@ -230,15 +230,15 @@ Partial Public Class Form1
                     pipo_double_2 = link_2_suite(scenario_i, i).tps_parcours_en_charge_en_s - 60.0# * pipo_double_1
                     pipo_double_2 = CDbl(Math.Truncate(pipo_double_2))
                     If pipo_double_2 < 10 Then
-                        pipo_str_1 = Str(pipo_double_1) & "m0" & pipo_double_2
+                        duree_en_texte = Str(pipo_double_1) & "m0" & pipo_double_2
                     Else
-                        pipo_str_1 = Str(pipo_double_1) & "m" & pipo_double_2
+                        duree_en_texte = Str(pipo_double_1) & "m" & pipo_double_2
                     End If
                     ' A dy of minus the flow half-width lifts the text off the centre line of its
                     ' band.
                     ligne_as_string = "<text stroke=" & Chr(34) & "red" & Chr(34) & " font-size=" & Chr(34) & CInt(3 * taille_texte) & "px" & Chr(34) & " style=" & Chr(34) & "text-anchor: middle" & Chr(34) & " dy=" & Chr(34) & "-" & CInt(Math.Truncate(demi_largeur_trait_dbl)) & Chr(34) & ">"
                     ligne_as_string = ligne_as_string & "<textPath xlink:href=" & Chr(34) & "#" & CStr(i) & Chr(34) & " startOffset=" & Chr(34) & "50%" & Chr(34) & ">"
-                    ligne_as_string = ligne_as_string & pipo_str_1 & "</textPath></text>"
+                    ligne_as_string = ligne_as_string & duree_en_texte & "</textPath></text>"
                     objWriter.WriteLine(ligne_as_string)
                 End If
             End If
@@ -283,15 +283,15 @@ Partial Public Class Form1
                 pipo_double_2 = cout_tps_pour_isochrone_atteinte_du_row_noeud(row_i_noeud) - 60.0# * pipo_double_1
                 pipo_double_2 = CDbl(Math.Truncate(pipo_double_2))
                 If pipo_double_2 < 10 Then
-                    pipo_str_1 = Str(pipo_double_1) & "m0" & pipo_double_2
+                    duree_en_texte = Str(pipo_double_1) & "m0" & pipo_double_2
                 Else
-                    pipo_str_1 = Str(pipo_double_1) & "m" & pipo_double_2
+                    duree_en_texte = Str(pipo_double_1) & "m" & pipo_double_2
                 End If
 
                 ligne_as_string = "<text x=" & Chr(34) & CStr(noeud(row_i_noeud).x_pour_affichage + 10) & Chr(34)
                 ligne_as_string = ligne_as_string & " y=" & Chr(34) & CStr(noeud(row_i_noeud).y_pour_affichage + demi_largeur_4) & Chr(34)
                 ligne_as_string = ligne_as_string & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & CStr(taille_texte_numero_noeud + 15) & "px" & Chr(34) & ">"
-                ligne_as_string = ligne_as_string & pipo_str_1 & "</text>"
+                ligne_as_string = ligne_as_string & duree_en_texte & "</text>"
                 objWriter.WriteLine(ligne_as_string)
             End If
         Next row_i_noeud

@@ -27,8 +27,8 @@ Partial Public Class Form1
         ' A row whose geometry cell contains "EMPTY" is reported as critical before any counting
         ' starts.
         For ligne_en_cours = 2 To (nbre_max_troncons + 5 - 1)
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)) Then
-                If (contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1).Contains("EMPTY")) Then
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt)) Then
+                If (contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt).Contains("EMPTY")) Then
                     Proc_warning_critical_and_termination("La ligne " & ligne_en_cours & " du fichier contient un troncon EMPTY")
                 End If
             End If
@@ -49,20 +49,20 @@ Partial Public Class Form1
             ligne_en_cours = i + 1
             ' The columns used are: 1 = WKT geometry, 2 = link ID, 6 = category, 10 = arbo flag. A
             ' row only counts as a link when its category cell is filled.
-            If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 6))) Then
-                If (contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1) = "") Then    '    =============================== pas de coordonnees to verif
+            If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_category))) Then
+                If (contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt) = "") Then    '    =============================== pas de coordonnees to verif
                     Proc_warning_critical_and_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " ne contient pas de coordonnees WKT")
                 Else
-                    If contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2) = "" Then    '    =============================== pas de ID de link to verif
+                    If contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis) = "" Then    '    =============================== pas de ID de link to verif
                         Proc_warning_critical_and_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " ne contient pas d ID de link")
                     Else
-                        If Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) = False Then
+                        If Cell_est_integer_strictement_positif(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis)) = False Then
                             Proc_warning_critical_and_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " contient un ID of the link is not an integer")
                         Else
-                            If (CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) < 0) Then
+                            If (CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis)) < 0) Then
                                 Proc_warning_non_critical_without_termination("The line " & ligne_en_cours & " of the file " & nom_du_fichier_csv_sans_l_extension & " contient un ID de link negatif")
                             Else
-                                pipo_int_1 = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2))
+                                pipo_int_1 = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis))
                                 If pipo_int_1 > 0 Then
                                     ' Only positive IDs count as links.
                                     row_max_des_links_hors_connecteurs = row_max_des_links_hors_connecteurs + 1
@@ -75,7 +75,7 @@ Partial Public Class Form1
                     End If   ' ID du link vide
 
                     '    =============================== autres champs warning
-                    cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 10)
+                    cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_arbo)
                     ' Column 10 must be empty or exactly 1. Each 1 adds one arbo slot to the
                     ' result arrays.
                     If (Cell_pas_vide(cell_string)) Then
@@ -253,24 +253,24 @@ Partial Public Class Form1
 
             id_qgis_max_des_links_avec_les_connecteurs = id_qgis_max_des_links_avec_les_connecteurs + 1
 
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1) = ""
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2) = CStr(id_qgis_max_des_links_avec_les_connecteurs)
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt) = ""
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis) = CStr(id_qgis_max_des_links_avec_les_connecteurs)
 
             ' Column 5 is the length and columns 7 to 9 are the ×100 cost factors. Column 1 is
             ' left empty, so the node-building loop at 568 skips these rows.
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 5) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_longueur) = "100"
             ' Connector rows use category ID 10. The row loop below checks it like any other link,
             ' so category 10 must exist in row_de_la_id_category and be below id_max_categories.
             ' Otherwise the load ends with a critical warning.
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 6) = "10"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 7) = "100"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 8) = "100"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 9) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_category) = "10"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_VL) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_PL) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_TC) = "100"
 
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 10) = ""
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_arbo) = ""
             contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_hpm) = ""
             contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_hps) = ""
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 15) = ""
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_jo) = ""
 
             For scenario_i = 1 To nbre_de_scenarios
                 ' The network column for a scenario is the first network column minus 1 plus
@@ -283,19 +283,19 @@ Partial Public Class Form1
 
             id_qgis_max_des_links_avec_les_connecteurs = id_qgis_max_des_links_avec_les_connecteurs + 1
 
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1) = ""
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2) = CStr(id_qgis_max_des_links_avec_les_connecteurs)
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt) = ""
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis) = CStr(id_qgis_max_des_links_avec_les_connecteurs)
 
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 5) = "100"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 6) = "10"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 7) = "100"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 8) = "100"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 9) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_longueur) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_category) = "10"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_VL) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_PL) = "100"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_TC) = "100"
 
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 10) = ""
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_arbo) = ""
             contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_hpm) = ""
             contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_hps) = ""
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 15) = ""
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_jo) = ""
 
             For scenario_i = 1 To nbre_de_scenarios
                 contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, num_colonne_du_premier_reseau_dans_fichier_reseau - 1 + reseau_num(scenario_i)) = chaine_sub_modes_autorises
@@ -312,15 +312,15 @@ Partial Public Class Form1
         ' 133.
         For numero_de_row_ordre_du_link = 1 To row_max_link
             ligne_en_cours = numero_de_row_ordre_du_link + 1
-            If Cell_pas_vide((contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2))) Then
-                If CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2)) > 0 Then
+            If Cell_pas_vide((contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis))) Then
+                If CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis)) > 0 Then
 
                     link_1_fixe(numero_de_row_ordre_du_link).row_du_link = numero_de_row_ordre_du_link
-                    link_1_fixe(numero_de_row_ordre_du_link).id_qgis_link = Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, 2)
+                    link_1_fixe(numero_de_row_ordre_du_link).id_qgis_link = Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, col_id_QGis)
 
-                    link_1_fixe(numero_de_row_ordre_du_link).link_wkt_troncon_str = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)
+                    link_1_fixe(numero_de_row_ordre_du_link).link_wkt_troncon_str = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt)
 
-                    cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 5)
+                    cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_longueur)
                     If (Cell_est_valide_et_non_nul(cell_string)) Then
                         link_1_fixe(numero_de_row_ordre_du_link).longueur_reelle_en_m = CInt(cell_string)
                     Else
@@ -331,13 +331,13 @@ Partial Public Class Form1
 
 
                     '    =============================== discretisation par category
-                    If Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, 6) > 0 Then
+                    If Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, col_category) > 0 Then
                         ' The category ID must be positive and strictly below id_max_categories,
                         ' and it must map to a category row greater than 0. Each failure is
                         ' reported as a critical warning.
-                        If Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, 6) < id_max_categories Then
-                            If row_de_la_id_category(Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, 6)) > 0 Then
-                                link_1_fixe(numero_de_row_ordre_du_link).row_category = row_de_la_id_category(Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, 6))
+                        If Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, col_category) < id_max_categories Then
+                            If row_de_la_id_category(Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, col_category)) > 0 Then
+                                link_1_fixe(numero_de_row_ordre_du_link).row_category = row_de_la_id_category(Function_recupere_integer_strict_positif_cell_line_col(ligne_en_cours, col_category))
 
                                 link_1_fixe(numero_de_row_ordre_du_link).est_autoroute_ou_denivele = categorie_troncons(link_1_fixe(numero_de_row_ordre_du_link).row_category).autoroute_ou_denivele
 
@@ -385,16 +385,16 @@ Partial Public Class Form1
                                 link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_PL = categorie_troncons(link_1_fixe(numero_de_row_ordre_du_link).row_category).category_cost_factor_x100_PL
                                 link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_TC = categorie_troncons(link_1_fixe(numero_de_row_ordre_du_link).row_category).category_cost_factor_x100_TC
 
-                                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 7)) = True Then
-                                    link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_VL = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 7))
+                                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_VL)) = True Then
+                                    link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_VL = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_VL))
                                 End If
 
-                                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 8)) = True Then
-                                    link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_PL = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 8))
+                                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_PL)) = True Then
+                                    link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_PL = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_PL))
                                 End If
 
-                                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 9)) = True Then
-                                    link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_TC = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 9))
+                                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_TC)) = True Then
+                                    link_1_fixe(numero_de_row_ordre_du_link).cost_factor_x100_troncon_TC = CInt(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_cost_factor_x100_TC))
                                 End If
 
                             Else
@@ -414,7 +414,7 @@ Partial Public Class Form1
                     Else
 
                         '    =============================== warnings
-                        cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 10)
+                        cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_arbo)
                         If (Cell_pas_vide(cell_string)) Then
                             If (Cell_est_integer_strictement_positif(cell_string) = False) Then
                                 Proc_warning_critical_and_termination("The line " & ligne_en_cours & " column arbo of network file " & nom_du_fichier_csv_sans_l_extension & " is not 1 or nothing")
@@ -437,7 +437,7 @@ Partial Public Class Form1
                     cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_hps)
                     If (Cell_pas_vide(cell_string)) Then link_2_suite(1, numero_de_row_ordre_du_link).comptages_hps = CInt(cell_string)
 
-                    cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 15)
+                    cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_jo)
                     If (Cell_pas_vide(cell_string)) Then link_2_suite(1, numero_de_row_ordre_du_link).comptages_jo = CInt(cell_string)
 
                     ' For each period, the count column is used first. When that count is zero or
@@ -525,17 +525,17 @@ Partial Public Class Form1
 
                 If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, num_colonne_du_premier_reseau_dans_fichier_reseau - 1 + reseau_num(scenario_i))) Then
 
-                    mystring = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, num_colonne_du_premier_reseau_dans_fichier_reseau - 1 + reseau_num(scenario_i))
+                    chaine_sub_modes_de_la_cellule = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, num_colonne_du_premier_reseau_dans_fichier_reseau - 1 + reseau_num(scenario_i))
 
-                    For oulipoupo = 0 To (mystring.Length - 1)
+                    For compteur = 0 To (chaine_sub_modes_de_la_cellule.Length - 1)
                         For type_sub_parent_i = 1 To nbr_of_sub_parent_modes
                             ' Each character of the cell is read as one mode number. A character
                             ' that is not a digit makes CInt throw.
-                            If CInt(mystring(oulipoupo).ToString) = type_sub_parent_i Then
+                            If CInt(chaine_sub_modes_de_la_cellule(compteur).ToString) = type_sub_parent_i Then
                                 link_ouvert_au_sub_parent(scenario_i, numero_de_row_ordre_du_link, type_sub_parent_i) = True
                             End If
                         Next type_sub_parent_i
-                    Next oulipoupo
+                    Next compteur
 
                 End If
 
@@ -650,9 +650,9 @@ Partial Public Class Form1
         For row_link_i = 1 To row_max_des_links_hors_connecteurs  ' ============ on commence a la PREMIERE ROW qui suit 
             ligne_en_cours = row_link_i + 1
             ' Connector rows have an empty column 1, so they create no nodes here.
-            If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 6)) AndAlso Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1))) Then
+            If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_category)) AndAlso Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt))) Then
 
-                coordonnees_du_troncon_en_cours_as_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1)                  ' la chaine contenant les coord a couper en morceaux
+                coordonnees_du_troncon_en_cours_as_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt)                  ' la chaine contenant les coord a couper en morceaux
 
                 'triche car format specifique enregistre par GVSig
                 coordonnees_du_troncon_en_cours_as_string = Epure_la_string_WKT_des_links_marche_avec_open_office_ou_libre_office_avec_et_ss_guillemet(coordonnees_du_troncon_en_cours_as_string)
@@ -853,8 +853,8 @@ Partial Public Class Form1
 
             row_troncon_en_cours = row_troncon_en_cours + 1
 
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1) = "MULTILINESTRING (" & "(" & CStr(zone(row_i_zone).x_qgis) & " " & Str(zone(row_i_zone).y_qgis) & "," & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).x_qgis) & " " & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).y_qgis) & "))"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2) = CStr(id_qgis_du_link_en_cours)
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt) = "MULTILINESTRING (" & "(" & CStr(zone(row_i_zone).x_qgis) & " " & Str(zone(row_i_zone).y_qgis) & "," & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).x_qgis) & " " & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).y_qgis) & "))"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis) = CStr(id_qgis_du_link_en_cours)
 
             link_1_fixe(row_troncon_en_cours).link_wkt_troncon_str = "MULTILINESTRING (" & "(" & CStr(zone(row_i_zone).x_qgis) & " " & Str(zone(row_i_zone).y_qgis) & "," & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).x_qgis) & " " & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).y_qgis) & "))"
 
@@ -878,8 +878,8 @@ Partial Public Class Form1
             id_qgis_du_link_en_cours = id_qgis_du_link_en_cours + 1
 
             row_troncon_en_cours = row_troncon_en_cours + 1
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 1) = "MULTILINESTRING (" & "(" & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).x_qgis) & " " & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).y_qgis) & "," & CStr(zone(row_i_zone).x_qgis) & " " & CStr(zone(row_i_zone).y_qgis) & "))"
-            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 2) = CStr(id_qgis_du_link_en_cours)
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_reseau_wkt) = "MULTILINESTRING (" & "(" & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).x_qgis) & " " & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).y_qgis) & "," & CStr(zone(row_i_zone).x_qgis) & " " & CStr(zone(row_i_zone).y_qgis) & "))"
+            contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis) = CStr(id_qgis_du_link_en_cours)
 
             link_1_fixe(row_troncon_en_cours).link_wkt_troncon_str = "MULTILINESTRING (" & "(" & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).x_qgis) & " " & CStr(noeud(Function_le_row_du_noeud_reseau_le_plus_proche_du_noeud_zone(row_i_zone)).y_qgis) & "," & CStr(zone(row_i_zone).x_qgis) & " " & CStr(zone(row_i_zone).y_qgis) & "))"
 

@@ -36,9 +36,9 @@ Partial Public Class Form1
 		If System.IO.File.Exists(fichier) = True Then
 			System.IO.File.Delete(fichier)
 		End If
-		Dim fichier_txt As New System.IO.StreamWriter(fichier)
+		Dim writer As New System.IO.StreamWriter(fichier)
 
-		En_tete_du_fichier_svg_inkscape(fichier_txt, fichier)
+		En_tete_du_fichier_svg_inkscape(writer, fichier)
 
 		pipo_int_1 = 0
 		' Draws the colour legend first, so roads, labels and nodes later in the file paint over
@@ -85,7 +85,7 @@ Partial Public Class Form1
 			ligne_as_string = ligne_as_string & " x1=""" & CInt(Fix(x1)) & """ y1=""" & CInt(Fix(y1)) & """"
 			ligne_as_string = ligne_as_string & " x2=""" & CInt(Fix(x2)) & """ y2=""" & CInt(Fix(y2)) & """"
 			ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & 2 * demi_largeur_trait_dbl & "px"" stroke-linecap=""butt""/>"
-			fichier_txt.WriteLine(ligne_as_string)
+			writer.WriteLine(ligne_as_string)
 		Next
 
 		' dessins des traits de roulement
@@ -176,7 +176,7 @@ Partial Public Class Form1
 				ligne_as_string = ligne_as_string & """M " & x2 & "," & y2
 				ligne_as_string = ligne_as_string & " L " & x1 & "," & y1 & """"
 				ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & CInt(Fix(2 * demi_largeur_trait_dbl)) & "px"" stroke-linecap=""butt""/>"
-				fichier_txt.WriteLine(ligne_as_string)
+				writer.WriteLine(ligne_as_string)
 
 			End If
 		Next
@@ -258,7 +258,7 @@ Partial Public Class Form1
 						ligne_as_string = ligne_as_string & "><textPath xlink:href=""#" & i & """ startOffset=""50%"">"
 						ligne_as_string = ligne_as_string & CInt(Fix(debits_uvp_link(scenario_i, 0, i))) & ""
 						ligne_as_string = ligne_as_string & "</textPath></text>"
-						fichier_txt.WriteLine(ligne_as_string)
+						writer.WriteLine(ligne_as_string)
 					End If
 
 				End If
@@ -296,7 +296,7 @@ Partial Public Class Form1
 					End If
 
 					ligne_as_string = "<circle r=""" & demi_largeur_du_noeud & """ cx=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage & """ cy=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage & """ fill=""" & couleur_du_noeud & """/>"
-					fichier_txt.WriteLine(ligne_as_string)
+					writer.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
@@ -314,7 +314,7 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
 					ligne_as_string = ligne_as_string & id & ""
 					ligne_as_string = ligne_as_string & "</text>"
-					fichier_txt.WriteLine(ligne_as_string)
+					writer.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
@@ -336,15 +336,15 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
 					ligne_as_string = ligne_as_string & "Zone " & j & ""
 					ligne_as_string = ligne_as_string & "</text>"
-					fichier_txt.WriteLine(ligne_as_string)
+					writer.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
 
 		' The closing tag must come after every element. The writer is closed only here.
 		ligne_as_string = "</svg>"
-		fichier_txt.WriteLine(ligne_as_string)
-		fichier_txt.Close()
+		writer.WriteLine(ligne_as_string)
+		writer.Close()
 
 	End Sub
 
@@ -360,9 +360,9 @@ Partial Public Class Form1
 		If System.IO.File.Exists(fichier) = True Then
 			System.IO.File.Delete(fichier)
 		End If
-		Dim fichier_txt As New System.IO.StreamWriter(fichier)
+		Dim writer As New System.IO.StreamWriter(fichier)
 
-		En_tete_du_fichier_svg_inkscape(fichier_txt, fichier)
+		En_tete_du_fichier_svg_inkscape(writer, fichier)
 
 		pipo_int_1 = 0
 		For i = 1 To 12
@@ -405,7 +405,7 @@ Partial Public Class Form1
 			ligne_as_string = ligne_as_string & " x1=""" & CInt(Fix(x1)) & """ y1=""" & CInt(Fix(y1)) & """"
 			ligne_as_string = ligne_as_string & " x2=""" & CInt(Fix(x2)) & """ y2=""" & CInt(Fix(y2)) & """"
 			ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & 2 * demi_largeur_trait_dbl & "px"" stroke-linecap=""butt""/>"
-			fichier_txt.WriteLine(ligne_as_string)
+			writer.WriteLine(ligne_as_string)
 
 		Next
 
@@ -488,7 +488,7 @@ Partial Public Class Form1
 				ligne_as_string = ligne_as_string & """M " & x2 & "," & y2
 				ligne_as_string = ligne_as_string & " L " & x1 & "," & y1 & """"
 				ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & CInt(Fix(2 * demi_largeur_trait_dbl)) & "px"" stroke-linecap=""butt""/>"
-				fichier_txt.WriteLine(ligne_as_string)
+				writer.WriteLine(ligne_as_string)
 
 			End If
 		Next
@@ -562,7 +562,7 @@ Partial Public Class Form1
 						ligne_as_string = ligne_as_string & "><textPath xlink:href=""#" & i & """ startOffset=""50%"">"
 						ligne_as_string = ligne_as_string & CInt(Fix(debits_tv_link(scenario_i, 0, i))) & ""
 						ligne_as_string = ligne_as_string & "</textPath></text>"
-						fichier_txt.WriteLine(ligne_as_string)
+						writer.WriteLine(ligne_as_string)
 					End If
 
 				End If
@@ -596,7 +596,7 @@ Partial Public Class Form1
 					End If
 
 					ligne_as_string = "<circle r=""" & demi_largeur_du_noeud & """ cx=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage & """ cy=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage & """ fill=""" & couleur_du_noeud & """/>"
-					fichier_txt.WriteLine(ligne_as_string)
+					writer.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
@@ -614,7 +614,7 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
 					ligne_as_string = ligne_as_string & id & ""
 					ligne_as_string = ligne_as_string & "</text>"
-					fichier_txt.WriteLine(ligne_as_string)
+					writer.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
@@ -636,14 +636,14 @@ Partial Public Class Form1
 					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
 					ligne_as_string = ligne_as_string & "Zone " & j & ""
 					ligne_as_string = ligne_as_string & "</text>"
-					fichier_txt.WriteLine(ligne_as_string)
+					writer.WriteLine(ligne_as_string)
 				End If
 			End If
 		Next
 
 		ligne_as_string = "</svg>"
-		fichier_txt.WriteLine(ligne_as_string)
-		fichier_txt.Close()
+		writer.WriteLine(ligne_as_string)
+		writer.Close()
 
 	End Sub
 

@@ -21,10 +21,10 @@ Partial Public Class Form1
 
 
     Public Sub Fichier_qgis_reseau_par_mode(ByVal fichier As String)
-        Dim stw As StreamWriter
+        Dim writer As StreamWriter
         'écriture du réseau au format Qgis, pour importer dans Qgis
         If File.Exists(fichier) Then File.Delete(fichier)
-        stw = New StreamWriter(fichier)
+        writer = New StreamWriter(fichier)
 
 
         ' Header has 20 fixed columns plus one per scenario, and each data row must write the same
@@ -55,7 +55,7 @@ Partial Public Class Form1
             ' reseau_nom is read from index 1 to nbre_de_scenarios.
             ligne_as_string = ligne_as_string & ";R_" & reseau_nom(scenario_i)
         Next
-        stw.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
         For i = 1 To row_max_link
             ligne_as_string = link_1_fixe(i).link_wkt_troncon_str
             ligne_as_string = ligne_as_string & ";" & link_1_fixe(i).id_qgis_link
@@ -150,12 +150,12 @@ Partial Public Class Form1
                     ligne_as_string = ligne_as_string & Microsoft.VisualBasic.Right(";", 0)  'usage nouveau .  à installer 
                 End If ' usage nouveau .  à installer
             Next 'i_sub_parent
-            stw.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next 'i
 
         ' Close flushes the buffered rows. Nothing reaches the file until then or until the buffer
         ' fills.
-        stw.Close()
+        writer.Close()
 
     End Sub
     Public Sub Calcul_base_largeur_traits_pour_svg()
@@ -250,13 +250,13 @@ Partial Public Class Form1
         Loop While loop_i <= longueur_max_chemin_parametre
     End Sub
     Public Sub Dessin_du_reseau_fil_de_fer(ByVal fichier As String)
-        Dim stw As StreamWriter
+        Dim writer As StreamWriter
         ' Halved here, and the result times capacity is written directly as stroke-width. Example:
         ' 0.00316 / 2 * 2000 ≈ 3.16, which gives 3px.
         coeff_largeur_trait_troncons_dbl = coeff_mult_largeur_trait_dbl(scenario_i) / 2
         If File.Exists(fichier) Then File.Delete(fichier)
-        stw = New StreamWriter(fichier)
-        Me.En_tete_du_fichier_svg_inkscape(stw, fichier)
+        writer = New StreamWriter(fichier)
+        Me.En_tete_du_fichier_svg_inkscape(writer, fichier)
 
 
         ' Thin grid every 100 units, then thick grid every 500. Loop Until checks at the end, so
@@ -267,7 +267,7 @@ Partial Public Class Form1
             ligne_as_string = "<line"
             ligne_as_string = ligne_as_string & " x1=""" & cadre_reseau_x1_egal_0 & """ y1=""" & ordonnee_ligne & """"
             ligne_as_string = ligne_as_string & " x2=""" & cadre_reseau_x2_positif & """ y2=""" & ordonnee_ligne & """ fill=""none"" stroke=""silver"" stroke-width=""1px"" stroke-linecap=""butt""/>"
-            stw.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             ordonnee_ligne = ordonnee_ligne + 100
         Loop Until ordonnee_ligne > cadre_reseau_y2_positif
 
@@ -276,7 +276,7 @@ Partial Public Class Form1
             ligne_as_string = "<line"
             ligne_as_string = ligne_as_string & " x1=""" & abscisse_ligne & """ y1=""" & cadre_reseau_y1_egal_0 & """"
             ligne_as_string = ligne_as_string & " x2=""" & abscisse_ligne & """ y2=""" & cadre_reseau_y2_positif & """ fill=""none"" stroke=""silver"" stroke-width=""1px"" stroke-linecap=""butt""/>"
-            stw.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             abscisse_ligne = abscisse_ligne + 100
         Loop Until abscisse_ligne > cadre_reseau_x2_positif
 
@@ -285,7 +285,7 @@ Partial Public Class Form1
             ligne_as_string = "<line"
             ligne_as_string = ligne_as_string & " x1=""" & cadre_reseau_x1_egal_0 & """ y1=""" & ordonnee_ligne & """"
             ligne_as_string = ligne_as_string & " x2=""" & cadre_reseau_x2_positif & """ y2=""" & ordonnee_ligne & """ fill=""none"" stroke=""silver"" stroke-width=""5px"" stroke-linecap=""butt""/>"
-            stw.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             ordonnee_ligne = ordonnee_ligne + 500
         Loop Until ordonnee_ligne > cadre_reseau_y2_positif
 
@@ -294,7 +294,7 @@ Partial Public Class Form1
             ligne_as_string = "<line"
             ligne_as_string = ligne_as_string & " x1=""" & abscisse_ligne & """ y1=""" & cadre_reseau_y1_egal_0 & """"
             ligne_as_string = ligne_as_string & " x2=""" & abscisse_ligne & """ y2=""" & cadre_reseau_y2_positif & """ fill=""none"" stroke=""silver"" stroke-width=""5px"" stroke-linecap=""butt""/>"
-            stw.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
             abscisse_ligne = abscisse_ligne + 500
         Loop Until abscisse_ligne > cadre_reseau_x2_positif
 
@@ -340,7 +340,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=""" & CInt(Fix(x1)) & """ y1=""" & CInt(Fix(y1)) & """"
             ligne_as_string = ligne_as_string & " x2=""" & CInt(Fix(x2)) & """ y2=""" & CInt(Fix(y2)) & """"
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & demi_largeur_trait_dbl & "px"" stroke-linecap=""butt""/>"
-            stw.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
 
         Next i
 
@@ -380,7 +380,7 @@ Partial Public Class Form1
             ' The label is the category row, not the category id written in the table export.
             ligne_as_string = ligne_as_string & link_1_fixe(i).row_category & Microsoft.VisualBasic.Right("", 0) 'usage facultatif pour export svg propre permettant de controle
             ligne_as_string = ligne_as_string & "</text>"
-            stw.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
 
 
         Next i
@@ -413,7 +413,7 @@ Partial Public Class Form1
                 ' = 8, a 16px square.
                 demi_largeur_du_noeud = CInt(coeff_taille_noeud / 10 * demi_largeur_du_noeud)
                 ligne_as_string = "<rect width=""" & 2 * demi_largeur_du_noeud & """ height=""" & 2 * demi_largeur_du_noeud & """ x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage - demi_largeur_du_noeud & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage - demi_largeur_du_noeud & """ fill=""" & couleur_du_noeud & """/>"
-                stw.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next id
 
@@ -424,7 +424,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 4 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 8 & """ stroke=""black"" font-size=""" & CInt(taille_texte_numero_noeud / 3) & "px"">"
                 ligne_as_string = ligne_as_string & id & Microsoft.VisualBasic.Right("", 0) 'usage facultatif pour export svg propre permettant controle
                 ligne_as_string = ligne_as_string & "</text>"
-                stw.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next id
 
@@ -440,15 +440,15 @@ Partial Public Class Form1
                     ligne_as_string = "<text x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 15 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 8 & """ stroke=""black"" font-size=""" & CInt(taille_texte / 3) & "px"">"
                     ligne_as_string = ligne_as_string & "Zone " & j & Microsoft.VisualBasic.Right("", 0) 'usage facultatif pour export svg propre permettant controle
                     ligne_as_string = ligne_as_string & "</text>"
-                    stw.WriteLine(ligne_as_string)
+                    writer.WriteLine(ligne_as_string)
                 End If
             End If
         Next j
 
         ligne_as_string = "</svg>" 'usage facultatif pour export svg propre permettant controle
-        stw.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
 
-        stw.Close()
+        writer.Close()
     End Sub
 
 End Class

@@ -445,14 +445,14 @@ Partial Public Class Form1
                             If pipo_int_1 < 0 Then pipo_int_1 = 0 - pipo_int_1
                             ' The GoTo jumps to the label just before Next, so it moves on to the
                             ' next node.
-                            If pipo_int_1 = 0 Then GoTo un_de_de_perdu
+                            If pipo_int_1 = 0 Then GoTo noeud_suivant_pour_les_cercles
                             ' nombre_de_branches_du_carrefour, like charge_row_noeud, is indexed
                             ' by row. Nodes with two branches or fewer get no delta circle.
-                            If nombre_de_branches_du_carrefour(row_i_noeud, scenario_i) <= 2 Then GoTo un_de_de_perdu
+                            If nombre_de_branches_du_carrefour(row_i_noeud, scenario_i) <= 2 Then GoTo noeud_suivant_pour_les_cercles
                             ' The radius grows with the square root of the change, so circle area
                             ' tracks the change. Example: a change of 400 gives 20 × 350 = 7000,
                             ' and a coefficient of 0.01 turns that into radius 70.
-                            pipo_double_0 = Math.Sqrt(CDbl(pipo_int_1))
+                            pipo_double_0 = Math.Sqrt(pipo_int_1)
                             pipo_double_0 = pipo_double_0 * 350
                             demi_largeur_du_noeud = CInt(pipo_double_0 * coeff_mult_largeur_trait_dbl(scenario_i))
                             If demi_largeur_du_noeud < 1 Then demi_largeur_du_noeud = 1
@@ -470,7 +470,7 @@ Partial Public Class Form1
                     End If
                 End If
             End If
-un_de_de_perdu:
+noeud_suivant_pour_les_cercles:
         Next row_i_noeud
         '=========================================================
         '=========================================================
@@ -482,9 +482,9 @@ un_de_de_perdu:
                         If noeud(row_i_noeud).est_impasse = False Then
                             pipo_int_1 = CInt(charge_row_noeud(row_i_noeud, scenario_i) - charge_row_noeud(row_i_noeud, 1))
                             If pipo_int_1 < 0 Then pipo_int_1 = 0 - pipo_int_1
-                            If pipo_int_1 = 0 Then GoTo pas_de_un_de_perdu
-                            If nombre_de_branches_du_carrefour(row_i_noeud, scenario_i) <= 2 Then GoTo pas_de_un_de_perdu
-                            pippox_double = Math.Sqrt(CDbl(pipo_int_1))
+                            If pipo_int_1 = 0 Then GoTo noeud_suivant_pour_les_textes
+                            If nombre_de_branches_du_carrefour(row_i_noeud, scenario_i) <= 2 Then GoTo noeud_suivant_pour_les_textes
+                            pippox_double = Math.Sqrt(pipo_int_1)
                             pippox_double = pippox_double * 120
                             demi_largeur_du_noeud = CInt(Fix(pippox_double * coeff_mult_largeur_trait_dbl(scenario_i)))
                             taille_texte = demi_largeur_du_noeud
@@ -496,7 +496,7 @@ un_de_de_perdu:
                     End If
                 End If
             End If
-pas_de_un_de_perdu:
+noeud_suivant_pour_les_textes:
         Next row_i_noeud
         '=========================================================
         ligne_as_string = "</svg>"

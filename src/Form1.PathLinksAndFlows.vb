@@ -57,18 +57,18 @@ Partial Public Class Form1
             ' Runs once without a transfer and twice with one. The first pass follows the second
             ' sub mode back to the transfer node. The second pass carries on from that same node
             ' and potential in the start sub mode.
-            For pipo4 = 1 To nombre_de_correspondance_pour_cet_O_D + 1
+            For passe_du_sub_mode = 1 To nombre_de_correspondance_pour_cet_O_D + 1
                 If nombre_de_correspondance_pour_cet_O_D = 0 Then
-                    If pipo4 = 1 Then
+                    If passe_du_sub_mode = 1 Then
                         type_sub_parent_i = sub_mode_de_debut_du_trajet
                     Else
                     End If
                 Else
-                    If pipo4 = 1 Then
+                    If passe_du_sub_mode = 1 Then
                         type_sub_parent_i = second_sub_mode_de_fin_de_trajet_possible
                     Else
                     End If
-                    If pipo4 = 2 Then
+                    If passe_du_sub_mode = 2 Then
                         type_sub_parent_i = sub_mode_de_debut_du_trajet
                     Else
                     End If
@@ -76,16 +76,16 @@ Partial Public Class Form1
 
                 If origine_chemin_atteinte_en_remontant_de_la_zone_arrivee = False Then
                     ' The second pass happens only when one transfer was counted.
-                    If pipo4 = 2 Then
+                    If passe_du_sub_mode = 2 Then
                         If type_input_trips_mode(num_matrice_trips_i).est_type_trajet_combine_VL_TC AndAlso noeud_est_correspondance_VP_TC_ou_TC_VP(noeud_row_en_cours_du_chemin_en_partant_de_la_fin, scenario_i) Then
                             'Ici, le noeud etudie est une correspondance. DOnc on prend en compte le potentiel AVANT correspondance, soit VP ) - VPcorr 
-                            pipo_potentiel_avant_correspondance_int = potentiel_du_row_noeud_depuis_O(noeud_row_en_cours_du_chemin_en_partant_de_la_fin, sub_mode_de_debut_du_trajet)
+                            potentiel_avant_correspondance_int = potentiel_du_row_noeud_depuis_O(noeud_row_en_cours_du_chemin_en_partant_de_la_fin, sub_mode_de_debut_du_trajet)
                             ' At a transfer node the second sub mode potential includes the
                             ' transfer cost. With a start sub mode potential of 30 and a transfer
                             ' cost of 5, a current potential of 35 drops back to 30. If the sum
                             ' does not match exactly, the potential is left as it is.
-                            If potentiel_row_noeud_en_cours_int = pipo_potentiel_avant_correspondance_int + cout_correspondance_entre_VP_et_TC_en_MaP_2sens_indifferencie Then
-                                potentiel_row_noeud_en_cours_int = pipo_potentiel_avant_correspondance_int
+                            If potentiel_row_noeud_en_cours_int = potentiel_avant_correspondance_int + cout_correspondance_entre_VP_et_TC_en_MaP_2sens_indifferencie Then
+                                potentiel_row_noeud_en_cours_int = potentiel_avant_correspondance_int
                             End If
                         End If
                     End If
@@ -106,32 +106,32 @@ Partial Public Class Form1
                                 ' then ends at once because loop_j is already at least 0.
                                 ' aucun_link_ajoute_bool stays True, which also stops the outer
                                 ' loop.
-                                pipaf = nbre_de_troncons_arrivant_au_row_noeud(noeud_row_en_cours_du_chemin_en_partant_de_la_fin)
-                                If pipaf = 0 Then
+                                nbre_de_troncons_arrivant_au_noeud_en_cours = nbre_de_troncons_arrivant_au_row_noeud(noeud_row_en_cours_du_chemin_en_partant_de_la_fin)
+                                If nbre_de_troncons_arrivant_au_noeud_en_cours = 0 Then
                                     Proc_warning_non_critical_without_termination("jkhgdfjhgdqfjkgqsjkdfhg")
                                 Else
                                     row_troncon_en_cours = row_troncons_arrivants_au_row_noeud(noeud_row_en_cours_du_chemin_en_partant_de_la_fin, loop_j)
                                     If link_ouvert_au_sub_parent(scenario_i, row_troncon_en_cours, type_sub_parent_i) = True Then
-                                        pipo_potentiel_debut_int = potentiel_du_row_noeud_depuis_O(noeud_row_depart_du_row_link(row_troncon_en_cours), type_sub_parent_i)
+                                        potentiel_debut_int = potentiel_du_row_noeud_depuis_O(noeud_row_depart_du_row_link(row_troncon_en_cours), type_sub_parent_i)
                                         ' Potentials must strictly decrease along the traced path.
                                         ' This prevents cycles, and it also means a zero-cost link
                                         ' is never taken.
-                                        If pipo_potentiel_debut_int < potentiel_row_noeud_en_cours_int Then
-                                            pipo_cout_troncon_int = cout_generalise_troncon_uvp(row_troncon_en_cours)
+                                        If potentiel_debut_int < potentiel_row_noeud_en_cours_int Then
+                                            cout_troncon_int = cout_generalise_troncon_uvp(row_troncon_en_cours)
                                             ' A public transport sub mode on a link closed to
                                             ' VL/PL uses the dedicated-lane cost. This must be the
                                             ' same cost that built the potentials, or the equality
                                             ' test below never matches.
                                             If type_sub_parent_link_autorization_veh(type_sub_parent_i).parent_TC = True And link_2_suite(scenario_i, row_troncon_en_cours).est_ouvert_a_la_circulation_des_veh_VL_PL = False Then
-                                                pipo_cout_troncon_int = cout_generalise_troncon_TC_site_propre(row_troncon_en_cours)
+                                                cout_troncon_int = cout_generalise_troncon_TC_site_propre(row_troncon_en_cours)
                                             Else
                                             End If
                                             ' With a start potential of 40 and a link cost of 15,
                                             ' a current potential of 55 matches. The start node
                                             ' then becomes the current node with potential 40.
-                                            If pipo_potentiel_debut_int + pipo_cout_troncon_int = potentiel_row_noeud_en_cours_int Then
+                                            If potentiel_debut_int + cout_troncon_int = potentiel_row_noeud_en_cours_int Then
                                                 noeud_row_en_cours_du_chemin_en_partant_de_la_fin = noeud_row_depart_du_row_link(row_troncon_en_cours)
-                                                potentiel_row_noeud_en_cours_int = pipo_potentiel_debut_int
+                                                potentiel_row_noeud_en_cours_int = potentiel_debut_int
                                                 est_link_et_arbo_ou_calage_du_plus_court_chemin_vers_D_depuis_O(row_troncon_en_cours, type_sub_parent_i) = True
                                                 aucun_link_ajoute_bool = False
                                                 link_arrivant_a_ce_noeud_ajoute_bool = True
@@ -147,13 +147,13 @@ Partial Public Class Form1
                                     End If
                                 End If
 
-                            Loop Until link_arrivant_a_ce_noeud_ajoute_bool = True Or loop_j >= pipaf
+                            Loop Until link_arrivant_a_ce_noeud_ajoute_bool = True Or loop_j >= nbre_de_troncons_arrivant_au_noeud_en_cours
 
                         End If
 
                     Loop Until origine_chemin_atteinte_en_remontant_de_la_zone_arrivee = True Or aucun_link_ajoute_bool = True Or loop_i > nb_max_loop
                 End If
-            Next pipo4
+            Next passe_du_sub_mode
         Else
         End If
 

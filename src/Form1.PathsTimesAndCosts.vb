@@ -167,7 +167,7 @@ Partial Public Class Form1
 
                     Next row_zone_depart
 
-                    pipouf_dble = 0
+                    longueur_max_des_chemins_min_od_dble = 0
 
                     For row_zone_depart = 1 To row_max_zone
                         If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_depart) = True Then
@@ -178,9 +178,9 @@ Partial Public Class Form1
                                         ' longueur_max_chemin_parametre from the first reset. When
                                         ' such a pair carries demand, that value becomes the
                                         ' reported maximum.
-                                        If pipouf_dble < longueur_min_chemin_od_a_vide(scenario_i, row_zone_depart, row_zone_arrivee) Then
+                                        If longueur_max_des_chemins_min_od_dble < longueur_min_chemin_od_a_vide(scenario_i, row_zone_depart, row_zone_arrivee) Then
                                             If (matrices_type_veh_input(num_matrice_trips_i, row_zone_depart, row_zone_arrivee) > 0.0) Then
-                                                pipouf_dble = longueur_min_chemin_od_a_vide(scenario_i, row_zone_depart, row_zone_arrivee)
+                                                longueur_max_des_chemins_min_od_dble = longueur_min_chemin_od_a_vide(scenario_i, row_zone_depart, row_zone_arrivee)
                                             End If
                                         End If
                                     End If
@@ -188,15 +188,15 @@ Partial Public Class Form1
                             Next row_zone_arrivee
                         End If
                     Next row_zone_depart
-                    Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "pipouf - length_min_path_od " & pipouf_dble)
+                    Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "pipouf - length_min_path_od " & longueur_max_des_chemins_min_od_dble)
                     For row_zone_depart = 1 To row_max_zone
                         If zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_depart) = True Then
                             For row_zone_arrivee = 1 To row_max_zone
                                 If (zone_existe_row_ne_sert_a_rien_faire_par_scenario(row_zone_arrivee) = True) Then
                                     If (row_zone_depart <> row_zone_arrivee) Then
-                                        If pipouf_dble = longueur_min_chemin_od_a_vide(scenario_i, row_zone_depart, row_zone_arrivee) Then
+                                        If longueur_max_des_chemins_min_od_dble = longueur_min_chemin_od_a_vide(scenario_i, row_zone_depart, row_zone_arrivee) Then
                                             If (matrices_type_veh_input(num_matrice_trips_i, row_zone_depart, row_zone_arrivee) > 0.0) Then
-                                                Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "pipouf - length_min_path_od " & pipouf_dble & " entre zones " & noeud_id_de_la_zone_row_zone(row_zone_depart) & " et " & noeud_id_de_la_zone_row_zone(row_zone_arrivee))
+                                                Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "pipouf - length_min_path_od " & longueur_max_des_chemins_min_od_dble & " entre zones " & noeud_id_de_la_zone_row_zone(row_zone_depart) & " et " & noeud_id_de_la_zone_row_zone(row_zone_arrivee))
                                             End If
                                         End If
                                     End If
@@ -354,36 +354,36 @@ Partial Public Class Form1
         Next
 
         '   Car attention, il faut faire la boucle suivante uniquement sur les troncons accessibles au véhicule en cours d'analyse
-        For ilouf = 1 To row_max_link
-            piko_double = Tps_parcours_en_charge_des_troncons_en_s(ilouf)
+        For row_link_j = 1 To row_max_link
+            piko_double = Tps_parcours_en_charge_des_troncons_en_s(row_link_j)
 
-            If (link_2_suite(scenario_i, ilouf).est_ouvert_a_la_circulation_des_veh_VL_PL = True) Then
+            If (link_2_suite(scenario_i, row_link_j).est_ouvert_a_la_circulation_des_veh_VL_PL = True) Then
 
                 If (piko_double > 10000000) Then
                     Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "CRITICAL WARNING - 10 !!!!")
-                    Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "CRITICAL WARNING - Link : " & ilouf & " of scenario " & scenario_i)
+                    Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "CRITICAL WARNING - Link : " & row_link_j & " of scenario " & scenario_i)
                 End If
 
                 ' The division relies on loaded times being at least 1.0 s, so the time
                 ' calculation must already have run for this scenario_i.
-                link_2_suite(scenario_i, ilouf).vitesse_en_ms_en_charge = link_1_fixe(ilouf).longueur_reelle_en_m / piko_double
+                link_2_suite(scenario_i, row_link_j).vitesse_en_ms_en_charge = link_1_fixe(row_link_j).longueur_reelle_en_m / piko_double
                 ' CInt rounds half to even, so 62.5 s becomes 62. It throws on values outside the
                 ' Int32 range, which the warning at 10,000,000 s only signals. For example, t =
                 ' 62.4 s, length 800 m and a coefficient of 2 give 2 * 62 + 800 = 924.
-                cout_generalise_troncon_uvp(ilouf) = coeff_tps_pour_cout_generalise_trajet * CInt(piko_double) + link_1_fixe(ilouf).longueur_reelle_en_m
-                cout_generalise_troncon_TC_site_propre(ilouf) = coeff_tps_pour_cout_generalise_trajet * CInt(piko_double) + link_1_fixe(ilouf).longueur_reelle_en_m
+                cout_generalise_troncon_uvp(row_link_j) = coeff_tps_pour_cout_generalise_trajet * CInt(piko_double) + link_1_fixe(row_link_j).longueur_reelle_en_m
+                cout_generalise_troncon_TC_site_propre(row_link_j) = coeff_tps_pour_cout_generalise_trajet * CInt(piko_double) + link_1_fixe(row_link_j).longueur_reelle_en_m
 
                 ' 214748364.7 is one tenth of Int32.MaxValue. The test runs before the percentage
                 ' factors are applied.
-                If cout_generalise_troncon_uvp(ilouf) > 214748364.7 Then
+                If cout_generalise_troncon_uvp(row_link_j) > 214748364.7 Then
 
-                    Proc_warning_non_critical_without_termination("Attention ! Troncon : " & ilouf & " du scenario " & scenario_i)
+                    Proc_warning_non_critical_without_termination("Attention ! Troncon : " & row_link_j & " du scenario " & scenario_i)
 
                 End If
 
-                If cout_generalise_troncon_TC_site_propre(ilouf) > 214748364.7 Then
+                If cout_generalise_troncon_TC_site_propre(row_link_j) > 214748364.7 Then
 
-                    Proc_warning_non_critical_without_termination("Attention ! Troncon : " & ilouf & " du scenario " & scenario_i)
+                    Proc_warning_non_critical_without_termination("Attention ! Troncon : " & row_link_j & " du scenario " & scenario_i)
 
                 End If
 
@@ -393,31 +393,31 @@ Partial Public Class Form1
                 If (type_input_trips_mode(num_matrice_trips_i).est_type_trajet_entierement_VL = True Or (type_input_trips_mode(num_matrice_trips_i).est_type_trajet_combine_VL_TC = True)) Then
 
                     ' Cost factors are percentages, so a factor of 120 turns 924 into 1108.8.
-                    cout_generalise_troncon_uvp(ilouf) = cout_generalise_troncon_uvp(ilouf) * link_1_fixe(ilouf).cost_factor_x100_troncon_VL / 100.0
+                    cout_generalise_troncon_uvp(row_link_j) = cout_generalise_troncon_uvp(row_link_j) * link_1_fixe(row_link_j).cost_factor_x100_troncon_VL / 100.0
 
                 End If
 
                 If (type_input_trips_mode(num_matrice_trips_i).est_type_trajet_entierement_PL = True) Then
 
-                    cout_generalise_troncon_uvp(ilouf) = cout_generalise_troncon_uvp(ilouf) * link_1_fixe(ilouf).cost_factor_x100_troncon_PL / 100.0
+                    cout_generalise_troncon_uvp(row_link_j) = cout_generalise_troncon_uvp(row_link_j) * link_1_fixe(row_link_j).cost_factor_x100_troncon_PL / 100.0
 
                 End If
 
                 If (type_input_trips_mode(num_matrice_trips_i).est_type_trajet_combine_VL_TC = True) Then
 
-                    cout_generalise_troncon_TC_site_propre(ilouf) = cout_generalise_troncon_TC_site_propre(ilouf) * link_1_fixe(ilouf).cost_factor_x100_troncon_TC / 100.0
+                    cout_generalise_troncon_TC_site_propre(row_link_j) = cout_generalise_troncon_TC_site_propre(row_link_j) * link_1_fixe(row_link_j).cost_factor_x100_troncon_TC / 100.0
 
                 End If
 
             Else
 
-                cout_generalise_troncon_TC_site_propre(ilouf) = coeff_tps_pour_cout_generalise_trajet * CInt(piko_double) + link_1_fixe(ilouf).longueur_reelle_en_m
+                cout_generalise_troncon_TC_site_propre(row_link_j) = coeff_tps_pour_cout_generalise_trajet * CInt(piko_double) + link_1_fixe(row_link_j).longueur_reelle_en_m
 
-                cout_generalise_troncon_TC_site_propre(ilouf) = cout_generalise_troncon_TC_site_propre(ilouf) * link_1_fixe(ilouf).cost_factor_x100_troncon_TC / 100.0
+                cout_generalise_troncon_TC_site_propre(row_link_j) = cout_generalise_troncon_TC_site_propre(row_link_j) * link_1_fixe(row_link_j).cost_factor_x100_troncon_TC / 100.0
 
             End If
 
-        Next ilouf
+        Next row_link_j
 
     End Sub
 
@@ -502,21 +502,21 @@ Partial Public Class Form1
             End If
         End If
 
-        For pipo4 = 1 To nombre_de_modes_autorises_dans_la_matrice(num_matrice_trips_i)
-            If pipo4 = 1 Then
+        For passe_du_sub_mode = 1 To nombre_de_modes_autorises_dans_la_matrice(num_matrice_trips_i)
+            If passe_du_sub_mode = 1 Then
                 type_sub_parent_i = sub_mode_de_debut_du_trajet
             End If
-            If pipo4 = 2 Then
+            If passe_du_sub_mode = 2 Then
                 type_sub_parent_i = second_sub_mode_de_fin_de_trajet_possible
             End If
 
-            If pipo4 = 1 Then
+            If passe_du_sub_mode = 1 Then
                 For row_i_noeud = 1 To row_max_noeud
                     noeud_a_deja_ete_atteint(row_i_noeud) = False
                 Next
                 noeud_a_deja_ete_atteint(noeud_row_de_la_zone_row_zone(row_zone_depart)) = True
             End If
-            If pipo4 = 2 Then
+            If passe_du_sub_mode = 2 Then
                 For row_i_noeud = 1 To row_max_noeud
                     noeud_a_deja_ete_atteint(row_i_noeud) = False
                 Next
@@ -525,7 +525,7 @@ Partial Public Class Form1
             ' The second mode starts only from transfer nodes the first mode reached. Each is
             ' seeded with the first-mode potential plus the transfer cost. The origin node is not
             ' seeded again for this mode.
-            If pipo4 = 2 Then
+            If passe_du_sub_mode = 2 Then
                 If type_input_trips_mode(num_matrice_trips_i).est_type_trajet_combine_VL_TC Then
                     For row_i_noeud = 1 To row_max_noeud
                         If noeud(row_i_noeud).noeud_existe Then
@@ -565,19 +565,19 @@ Partial Public Class Form1
                 For row_link_i = 1 To row_max_link
                     If troncon_a_utilise(row_link_i) = True Then
                         If noeud_a_deja_ete_atteint(noeud_row_depart_du_row_link(row_link_i)) = True Then
-                            pipo_potentiel_debut_int = potentiel_du_row_noeud_depuis_O(noeud_row_depart_du_row_link(row_link_i), type_sub_parent_i)
+                            potentiel_debut_int = potentiel_du_row_noeud_depuis_O(noeud_row_depart_du_row_link(row_link_i), type_sub_parent_i)
                             ' If the end node is already no dearer than the start node, adding a
                             ' link cost of zero or more cannot improve it, so the cost lookup is
                             ' skipped. This relies on link costs never being negative.
-                            If potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), type_sub_parent_i) > pipo_potentiel_debut_int Then
-                                pipo_cout_troncon_int = cout_generalise_troncon_uvp(row_link_i)
+                            If potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), type_sub_parent_i) > potentiel_debut_int Then
+                                cout_troncon_int = cout_generalise_troncon_uvp(row_link_i)
                                 ' Public transport links closed to cars use the dedicated-track
                                 ' cost. Public transport on links open to cars uses the car cost.
                                 If type_sub_parent_link_autorization_veh(type_sub_parent_i).parent_TC And (link_2_suite(scenario_i, row_link_i).est_ouvert_a_la_circulation_des_veh_VL_PL = False) Then
-                                    pipo_cout_troncon_int = cout_generalise_troncon_TC_site_propre(row_link_i)
+                                    cout_troncon_int = cout_generalise_troncon_TC_site_propre(row_link_i)
                                 End If
-                                If pipo_potentiel_debut_int + pipo_cout_troncon_int < potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), type_sub_parent_i) Then
-                                    potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), type_sub_parent_i) = pipo_potentiel_debut_int + pipo_cout_troncon_int
+                                If potentiel_debut_int + cout_troncon_int < potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), type_sub_parent_i) Then
+                                    potentiel_du_row_noeud_depuis_O(noeud_row_arrivee_du_row_link(row_link_i), type_sub_parent_i) = potentiel_debut_int + cout_troncon_int
                                     noeud_a_deja_ete_atteint(noeud_row_arrivee_du_row_link(row_link_i)) = True
                                     aucun_cout_acces_noeud_modifie = False
                                 End If
@@ -595,7 +595,7 @@ Partial Public Class Form1
             If loop_max < loop_i Then
                 loop_max = loop_i
             End If
-        Next pipo4
+        Next passe_du_sub_mode
 
     End Sub
 

@@ -31,8 +31,8 @@ Partial Public Class Form1
         If File.Exists(fichier) Then
             File.Delete(fichier)
         End If
-        Dim ffinal As New StreamWriter(fichier)
-        En_tete_du_fichier_svg_inkscape(ffinal, fichier)
+        Dim writer As New StreamWriter(fichier)
+        En_tete_du_fichier_svg_inkscape(writer, fichier)
         For i = 1 To row_max_link
             ' voir simulation 1
             If Not link_1_fixe(i).connecte_une_zone Then
@@ -115,7 +115,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x2=" & Chr(34) & CInt(Truncate(x2)) & Chr(34) & " y2=" & Chr(34) & CInt(Truncate(y2)) & Chr(34)
             ' Butt caps keep the stroke from running past the node positions.
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & CInt(2 * demi_largeur_trait_dbl) & "px"" stroke-linecap=""butt""/>"
-            ffinal.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next i
 
         ' The speed labels use 60px text. taille_texte is set before the loop because the zone
@@ -165,7 +165,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=" & Chr(34) & CInt(coord_x) & Chr(34) & " y=" & Chr(34) & CInt(coord_y) & Chr(34) & " stroke=""red"" font-size=""" & taille_texte & "px"">"
                 ligne_as_string = ligne_as_string & pipo_int_2
                 ligne_as_string = ligne_as_string & "</text>"
-                ffinal.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
 
         Next i
@@ -204,7 +204,7 @@ Partial Public Class Form1
                 ligne_as_string = "<rect width=" & Chr(34) & 2 * demi_largeur_du_noeud & Chr(34) & " height=" & Chr(34) & 2 * demi_largeur_du_noeud & Chr(34) & " x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage - demi_largeur_du_noeud & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage - demi_largeur_du_noeud & Chr(34) & " fill=""" & couleur_du_noeud & """/>"
                 ' The square is twice the half-width wide and shifted back by the half-width, so
                 ' it is centred on the node. A zone square is 24 by 24.
-                ffinal.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next
 
@@ -213,7 +213,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte_numero_noeud & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
-                ffinal.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next
 
@@ -228,15 +228,15 @@ Partial Public Class Form1
                     ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte & "px"">"
                     ligne_as_string = ligne_as_string & "Zone " & j
                     ligne_as_string = ligne_as_string & "</text>"
-                    ffinal.WriteLine(ligne_as_string)
+                    writer.WriteLine(ligne_as_string)
                 End If
             End If
         Next j
 
         ligne_as_string = "</svg>"
-        ffinal.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
         ' Close flushes the buffered writer; the file is incomplete until it runs.
-        ffinal.Close()
+        writer.Close()
 
     End Sub
 
@@ -253,8 +253,8 @@ Partial Public Class Form1
         If File.Exists(fichier) Then
             File.Delete(fichier)
         End If
-        Dim ffinal As New StreamWriter(fichier)
-        En_tete_du_fichier_svg_inkscape(ffinal, fichier)
+        Dim writer As New StreamWriter(fichier)
+        En_tete_du_fichier_svg_inkscape(writer, fichier)
         For i = 1 To row_max_link
             ' voir simulation 1
             If Not link_1_fixe(i).connecte_une_zone Then
@@ -324,7 +324,7 @@ Partial Public Class Form1
             ligne_as_string = ligne_as_string & " x1=" & Chr(34) & CInt(Truncate(x1)) & Chr(34) & " y1=" & Chr(34) & CInt(Truncate(y1)) & Chr(34)
             ligne_as_string = ligne_as_string & " x2=" & Chr(34) & CInt(Truncate(x2)) & Chr(34) & " y2=" & Chr(34) & CInt(Truncate(y2)) & Chr(34)
             ligne_as_string = ligne_as_string & " fill=""none"" stroke=""" & couleur_trait & """ stroke-width=""" & CInt(2 * demi_largeur_trait_dbl) & "px"" stroke-linecap=""butt""/>"
-            ffinal.WriteLine(ligne_as_string)
+            writer.WriteLine(ligne_as_string)
         Next i
 
         taille_texte = demi_largeur_19
@@ -369,7 +369,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=" & Chr(34) & CInt(coord_x) & Chr(34) & " y=" & Chr(34) & CInt(coord_y) & Chr(34) & " stroke=""red"" font-size=""" & taille_texte & "px"">"
                 ligne_as_string = ligne_as_string & pipo_int_1
                 ligne_as_string = ligne_as_string & "</text>"
-                ffinal.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
 
         Next i
@@ -403,7 +403,7 @@ Partial Public Class Form1
                 End If
                 'carre
                 ligne_as_string = "<rect width=" & Chr(34) & 2 * demi_largeur_du_noeud & Chr(34) & " height=" & Chr(34) & 2 * demi_largeur_du_noeud & Chr(34) & " x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage - demi_largeur_du_noeud & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage - demi_largeur_du_noeud & Chr(34) & " fill=""" & couleur_du_noeud & """/>"
-                ffinal.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next
 
@@ -412,7 +412,7 @@ Partial Public Class Form1
                 ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte_numero_noeud & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
-                ffinal.WriteLine(ligne_as_string)
+                writer.WriteLine(ligne_as_string)
             End If
         Next
 
@@ -427,15 +427,15 @@ Partial Public Class Form1
                     ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte & "px"">"
                     ligne_as_string = ligne_as_string & "Zone " & j
                     ligne_as_string = ligne_as_string & "</text>"
-                    ffinal.WriteLine(ligne_as_string)
+                    writer.WriteLine(ligne_as_string)
                 End If
             End If
         Next j
 
         ligne_as_string = "</svg>"
-        ffinal.WriteLine(ligne_as_string)
+        writer.WriteLine(ligne_as_string)
         ' Close flushes the buffered writer; the file is incomplete until it runs.
-        ffinal.Close()
+        writer.Close()
 
     End Sub
 

@@ -1,6 +1,5 @@
 Imports System.Math
 Imports System.Reflection
-Imports version_du_programme
 Imports Microsoft.VisualBasic.FileIO
 
 Partial Public Class Form1
@@ -110,23 +109,22 @@ Partial Public Class Form1
     Private Const Premiere_ligne_de_donnees_du_fichier_excel_reseau_troncon = 2
     Private Const Premiere_ligne_de_donnees_du_fichier_excel_zone = 2
 
-    Public dumb_increasing_size_string As String
     ''' <summary>
     ''' These counters are fields shared by the whole form. A method called inside a loop that also
     ''' uses i, j, k, l or m changes the caller's counter.
     ''' </summary>
     Public i, j, k, l, m As Integer
-    Public pipo_int_1, pipo_int_2, pipo_int_3 As Integer
-    Public poppih_int, blourp, ikiki, ilouf As Integer
+    Public pipo_int_1, pipo_int_2 As Integer
+    Public row_link_j As Integer
     Public valeur_int As Integer
-    Public pipaf, pipotage As Integer
-    Public pipo_1, pipo2, pipo3, pipo4 As Integer
+    Public nbre_de_troncons_arrivant_au_noeud_en_cours As Integer
+    Public config_de_retouche, passe_du_sub_mode As Integer
     Public id As Integer
     Public pipo_double_0, pipo_double_1, pipo_double_2, pipo_double_3 As Double
     Public pipotage_double_1, pipotage_double_2, pipotage_double_4 As Double
-    Public pipouf_dble, pipa_dble, pippox_double, piko_double As Double
-    Public pipo_str_1 As String
-    Public pipo_string As String
+    Public longueur_max_des_chemins_min_od_dble, flux_total_des_matrices_a_affecter_dble, pippox_double, piko_double As Double
+    Public duree_en_texte As String
+    Public entete_de_colonne As String
     Public texte_complet_du_fichier_log_str As String = ""
     Public texte_complet_de_la_fenetre_verbose As String
     Public car_suivant As String
@@ -345,14 +343,13 @@ Partial Public Class Form1
     Public noeud_row_xx_atteint() As Boolean
     Public potentiel_du_row_noeud_depuis_O(,) As Integer
     Public noeud_a_deja_ete_atteint(), noeud_deja_atteint() As Boolean
-    Public pipo_potentiel_avant_correspondance_int As Integer
-    Public pipo_potentiel_apres_correspondance_int As Integer
+    Public potentiel_avant_correspondance_int As Integer
     Public potentiel_row_noeud_en_cours_int As Integer
-    Public pipo_potentiel_debut_int As Integer
-    Public pipo_cout_troncon_int As Integer
+    Public potentiel_debut_int As Integer
+    Public cout_troncon_int As Integer
     Public cout_tps_pour_isochrone_atteinte_du_row_noeud() As Double
 
-    Public mystring As String
+    Public chaine_sub_modes_de_la_cellule As String
     Public row_troncon_en_cours As Integer
     Public nbre_max_de_troncons_arrivants_a_un_noeud, nbre_de_troncons_arrivant_au_row_noeud() As Integer
     Public row_troncons_arrivants_au_row_noeud(,) As Integer
@@ -385,7 +382,7 @@ Partial Public Class Form1
     Public zone() As Zones
     Public pole_d_echange() As Pole_d_echanges
     Public categorie_troncons() As Categories_troncon
-    Public oulipoupo As Integer
+    Public compteur As Integer
     Public nombre_de_troncons_connecteurs As Integer
     Public dist_min_en_m As Double
     Public num_matrice_a_caler As Integer
@@ -451,10 +448,10 @@ Partial Public Class Form1
     Private components As System.ComponentModel.IContainer
 
     ''' <summary>
-    ''' Despite its name, this handles this form's own Load event. The folder-name text from the
-    ''' embedded resources is therefore in place before either Run button can be clicked.
+    ''' The folder-name text from the embedded resources is in place before either Run button can
+    ''' be clicked.
     ''' </summary>
-    Private Sub Form2_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         contenu_du_Fichier_folders_name_en_txt = My.Resources.folders_name
     End Sub
 
