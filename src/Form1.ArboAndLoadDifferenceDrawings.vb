@@ -177,7 +177,7 @@ Partial Public Class Form1
 
         '---3---affichage des débits arbo **********************************************
 
-        taille_texte = demi_largeur_4
+        taille_texte = 20
 
         'on a oublié que l'on a le dernier arbor de calage qui n'est pas
         'réparti par rapport à 1 mais par rapport à la compta
@@ -368,15 +368,15 @@ Partial Public Class Form1
                 couleur_trait = "tomato"
             ElseIf pipo_int_1 > 70 Then
                 couleur_trait = "orange"
-            ElseIf pipo_int_1 > demi_largeur_19 Then
+            ElseIf pipo_int_1 > 60 Then
                 couleur_trait = "gold"
-            ElseIf pipo_int_1 > demi_largeur_17 Then
+            ElseIf pipo_int_1 > 50 Then
                 couleur_trait = "khaki"
-            ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+            ElseIf pipo_int_1 > 40 Then
                 couleur_trait = "yellow"
             ElseIf pipo_int_1 > 30 Then
                 couleur_trait = "limegreen"
-            ElseIf pipo_int_1 > demi_largeur_4 Then
+            ElseIf pipo_int_1 > 20 Then
                 couleur_trait = "lawngreen"
             ElseIf pipo_int_1 > 10 Then
                 couleur_trait = "palegreen"
@@ -436,7 +436,7 @@ Partial Public Class Form1
                     couleur_trait = "orange"
                 ElseIf pipo_int_1 > 150 Then
                     couleur_trait = "gold"
-                ElseIf pipo_int_1 > demi_largeur_17 Then
+                ElseIf pipo_int_1 > 50 Then
                     couleur_trait = "yellow"
                 ElseIf pipo_int_1 > -50 Then
                     couleur_trait = "gainsboro"
@@ -628,7 +628,7 @@ Partial Public Class Form1
             If noeud(row_noeud_du_id_noeud(id)).noeud_existe AndAlso Not noeud(row_noeud_du_id_noeud(id)).de_construction Then
 
                 'affichage du numerodu noeud, plus petit que le texte de la zone
-                ligne_as_string = "<text" & " x=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & Chr(34) & " y=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4) & Chr(34) & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & CStr(taille_texte_numero_noeud) & "px" & Chr(34) & ">"
+                ligne_as_string = "<text" & " x=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & Chr(34) & " y=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20) & Chr(34) & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & CStr(taille_texte_numero_noeud) & "px" & Chr(34) & ">"
 
                 ligne_as_string = ligne_as_string & CStr(id) & "</text>"
 
@@ -642,14 +642,14 @@ Partial Public Class Form1
         ' le id détat du noeud (existant, de construction ou hors réseau ) mais la colonne E 
         ' 1 : existante ou de construction et donc active 
 
-        taille_texte = demi_largeur_17
+        taille_texte = 50
 
         For j = 1 To row_max_zone
             If (zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) AndAlso noeud_id_de_la_zone_row_zone(j) > 0) Then
                 'nom de la zone iicle par id de noeud de la zone
                 id_noeud = noeud_id_de_la_zone_row_zone(j)
                 'affichage du numerodu noeud, plus petit que le texte de la zone
-                ligne_as_string = "<text" & " x=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17) & Chr(34) & " y=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4) & Chr(34) & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & CStr(taille_texte) & "px" & Chr(34) & ">"
+                ligne_as_string = "<text" & " x=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50) & Chr(34) & " y=" & Chr(34) & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20) & Chr(34) & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & CStr(taille_texte) & "px" & Chr(34) & ">"
 
                 ligne_as_string = ligne_as_string & "Zone " & CStr(j) & "</text>"
 

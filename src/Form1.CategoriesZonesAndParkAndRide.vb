@@ -15,7 +15,7 @@ Partial Public Class Form1
         Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, nom_du_fichier_csv_sans_l_extension & extension_csv)
 
         ' The table is 340 by 340. Category rows past nbre_max_category are not scanned.
-        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(340, 340, nom_du_fichier_csv_sans_l_extension)
+        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nombre_de_lignes_max_des_fichiers_csv, nombre_de_colonnes_max_des_fichiers_csv, nom_du_fichier_csv_sans_l_extension)
 
         nbre_categories = 0
         i = 0
@@ -104,7 +104,7 @@ Partial Public Class Form1
 
                         ' The match is case-sensitive. "major" gives priority 2, "minor" gives 1,
                         ' and anything else or an empty cell keeps 0.
-                        cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_hps)
+                        cell_string = contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, 13)
                         If Cell_pas_vide(cell_string) Then
                             If cell_string = "major" Then
                                 categorie_troncons(row_category).priority = 2
@@ -160,7 +160,7 @@ Partial Public Class Form1
 
 
         ' The row limit is nbre_max_de_noeuds, so the zone count can never exceed it.
-        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nbre_max_de_noeuds, 340, nom_du_fichier_csv_sans_l_extension)
+        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nbre_max_de_noeuds, nombre_de_colonnes_max_des_fichiers_csv, nom_du_fichier_csv_sans_l_extension)
 
         row_max_zone = 0
         ' EMPTY in the WKT column only raises a warning. The row is still counted and read if
@@ -334,7 +334,7 @@ Partial Public Class Form1
 
         ' P&R nodes are read from the same folder as the zone file, with the same row limit of
         ' nbre_max_de_noeuds.
-        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nbre_max_de_noeuds, 340, nom_du_fichier_csv_sans_l_extension)
+        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nbre_max_de_noeuds, nombre_de_colonnes_max_des_fichiers_csv, nom_du_fichier_csv_sans_l_extension)
 
         ' vérif des données
         row_max_pole_correspondance = 0

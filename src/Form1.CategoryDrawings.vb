@@ -116,7 +116,7 @@ Partial Public Class Form1
         Next i
 
         ' The half-width constants double as text sizes: labels here use 20 px.
-        taille_texte = demi_largeur_4 'on remet cette valeur
+        taille_texte = 20 'on remet cette valeur
 
         For i = 1 To row_max_link '===================== Dessin des links, categorie
             demi_largeur_trait_dbl = 15
@@ -184,9 +184,9 @@ Partial Public Class Form1
 
         For id = 1 To num_id_noeud_max '===================== Numero des nodes
             If noeud(row_noeud_du_id_noeud(id)).noeud_existe = True Then
-                ' Numbers sit 10 right of the node centre and demi_largeur_4 (20) below it,
+                ' Numbers sit 10 right of the node centre and 20 below it,
                 ' whatever the node's size.
-                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte_numero_noeud) & "px"">"
+                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20) & """ stroke=""black"" font-size=""" & CStr(taille_texte_numero_noeud) & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
                 writer.WriteLine(ligne_as_string)
@@ -196,13 +196,13 @@ Partial Public Class Form1
 
 
         ' Zone names use 50 px text and sit 50 right of the node centre and 20 below it.
-        taille_texte = demi_largeur_17
+        taille_texte = 50
         For j = 1 To row_max_zone '===================== Nom des zones sur le réseau
             ' A zone is labelled only when it exists and has a node id above 0. That id must have
             ' a row in row_noeud_du_id_noeud.
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) = True AndAlso noeud_id_de_la_zone_row_zone(j) > 0 Then
                 id_noeud = noeud_id_de_la_zone_row_zone(j)
-                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte) & "px"">"
+                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20) & """ stroke=""black"" font-size=""" & CStr(taille_texte) & "px"">"
                 ligne_as_string = ligne_as_string & "Zone " & j
                 ligne_as_string = ligne_as_string & "</text>"
                 writer.WriteLine(ligne_as_string)
@@ -335,7 +335,7 @@ Partial Public Class Form1
             writer.WriteLine(ligne_as_string)
         Next i
 
-        taille_texte = demi_largeur_19
+        taille_texte = 60
         For i = 1 To row_max_link '===================== Dessin des links, categorie
             ' Only open links with a positive category get a label, unlike the other drawing,
             ' which labels every link.
@@ -398,17 +398,17 @@ Partial Public Class Form1
 
         For id = 1 To num_id_noeud_max '===================== Numero des nodes
             If noeud(row_noeud_du_id_noeud(id)).noeud_existe = True Then
-                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte_numero_noeud) & "px"">"
+                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20) & """ stroke=""black"" font-size=""" & CStr(taille_texte_numero_noeud) & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
                 writer.WriteLine(ligne_as_string)
             End If
         Next id
-        taille_texte = demi_largeur_17
+        taille_texte = 50
         For j = 1 To row_max_zone '===================== Nom des zones sur le réseau
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) = True AndAlso noeud_id_de_la_zone_row_zone(j) > 0 Then
                 id_noeud = noeud_id_de_la_zone_row_zone(j)
-                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4) & """ stroke=""black"" font-size=""" & CStr(taille_texte) & "px"">"
+                ligne_as_string = "<text x=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50) & """ y=""" & CStr(noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20) & """ stroke=""black"" font-size=""" & CStr(taille_texte) & "px"">"
                 ligne_as_string = ligne_as_string & "Zone " & j
                 ligne_as_string = ligne_as_string & "</text>"
                 writer.WriteLine(ligne_as_string)

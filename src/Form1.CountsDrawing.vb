@@ -221,7 +221,7 @@ Partial Public Class Form1
 
         Next i
 
-        taille_texte = demi_largeur_4
+        taille_texte = 20
 
         For i = 1 To row_max_link
 
@@ -265,7 +265,7 @@ Partial Public Class Form1
         Next i
 
         ' Difference labels use twice the text size of the flow labels.
-        taille_texte = demi_largeur_trait_legende_40
+        taille_texte = 40
 
         For i = 1 To row_max_link
 
@@ -349,7 +349,7 @@ Partial Public Class Form1
                 'Dans cette boucle 'for', on inscrit le numero du noeud
                 ligne_as_string = "<text" _
                                   & " x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """" _
-                                  & " y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & """" _
+                                  & " y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20 & """" _
                                   & " stroke=""grey" & """" _
                                   & " font-size=""" & taille_texte_numero_noeud & "px"">"
                 ligne_as_string = ligne_as_string & (id)
@@ -358,7 +358,7 @@ Partial Public Class Form1
             End If
         Next id
 
-        taille_texte = demi_largeur_17
+        taille_texte = 50
 
         ' A node id of 0 marks a zone with no node, and that zone gets no label.
         For j = 1 To row_max_zone
@@ -366,8 +366,8 @@ Partial Public Class Form1
             AndAlso noeud_id_de_la_zone_row_zone(j) > 0 Then
                 id_noeud = noeud_id_de_la_zone_row_zone(j)
                 ligne_as_string = "<text" _
-                                  & " x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & """" _
-                                  & " y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & """" _
+                                  & " x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50 & """" _
+                                  & " y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20 & """" _
                                   & " stroke=""grey" & """" _
                                   & " font-size=""" & taille_texte & "px"">"
                 ligne_as_string = ligne_as_string & ("Zone ") & (j)

@@ -767,9 +767,8 @@ Partial Public Class Form1
 
         colonne = 2
 
-        ' The first argument is the line number in the file, counting blank lines, even where a
-        ' named value such as col_hpm is passed. Inserting a line in the file shifts every later
-        ' parameter.
+        ' The first argument is the line number in the file, counting blank lines. Inserting a line
+        ' in the file shifts every later parameter.
         choix_nombre_d_iterations = Function_recupere_integer_strict_positif_cell_line_col(3, colonne)
 
         taille_supp_de_fichier_matrice = Function_recupere_integer_strict_positif_cell_line_col(5, colonne)
@@ -790,9 +789,9 @@ Partial Public Class Form1
 
         tps_en_s_de_parcours_min_d_un_troncon_a_vide = Function_recupere_integer_strict_positif_cell_line_col(10, colonne)
 
-        longueur_max_chemin_parametre = Function_recupere_integer_strict_positif_cell_line_col(col_hpm, colonne)
+        longueur_max_chemin_parametre = Function_recupere_integer_strict_positif_cell_line_col(11, colonne)
 
-        nbre_max_troncons = Function_recupere_integer_strict_positif_cell_line_col(col_hps, colonne)
+        nbre_max_troncons = Function_recupere_integer_strict_positif_cell_line_col(13, colonne)
 
         ' Two end nodes per link bound the node count when no node is shared, e.g. 40000 links
         ' allow 80000 nodes.
@@ -806,19 +805,19 @@ Partial Public Class Form1
 
         cout_gen_trajet_max = Function_recupere_integer_strict_positif_cell_line_col(19, colonne)
 
-        tolerance_cout_gen_parcours_troncon = Function_recupere_integer_strict_positif_cell_line_col(demi_largeur_4, colonne)
+        tolerance_cout_gen_parcours_troncon = Function_recupere_integer_strict_positif_cell_line_col(20, colonne)
         ' The file holds the tolerance in tenths, e.g. 5 gives 0.5.
         tolerance_cout_gen_parcours_troncon = tolerance_cout_gen_parcours_troncon / 10
 
         cout_gener_troncon_max_par_defaut = Function_recupere_integer_strict_positif_cell_line_col(21, colonne)
 
-        coeff_tps_pour_cout_generalise_trajet = Function_recupere_integer_strict_positif_cell_line_col(demi_largeur_5, colonne)
+        coeff_tps_pour_cout_generalise_trajet = Function_recupere_integer_strict_positif_cell_line_col(25, colonne)
 
         id_max_categories = Function_recupere_integer_strict_positif_cell_line_col(27, colonne)
 
         distance_min_entre_2_noeuds_en_metre = Function_recupere_integer_strict_positif_cell_line_col(28, colonne)
 
-        cout_correspondance_entre_VP_et_TC_en_MaP_2sens_indifferencie = Function_recupere_integer_strict_positif_cell_line_col(demi_largeur_11, colonne)
+        cout_correspondance_entre_VP_et_TC_en_MaP_2sens_indifferencie = Function_recupere_integer_strict_positif_cell_line_col(33, colonne)
 
         'end def
 
@@ -853,7 +852,7 @@ Partial Public Class Form1
 
         noeud_isochrone = Function_recupere_integer_strict_positif_cell_line_col(12, colonne)
 
-        seuil_min_tracage_ligne_desir = Function_recupere_integer_strict_positif_cell_line_col(col_hps, colonne)
+        seuil_min_tracage_ligne_desir = Function_recupere_integer_strict_positif_cell_line_col(13, colonne)
 
         num_colonne_du_premier_reseau_dans_fichier_reseau = Function_recupere_integer_strict_positif_cell_line_col(16, colonne)
 
@@ -861,7 +860,7 @@ Partial Public Class Form1
 
         coeff_largeur_trait_x = Function_recupere_integer_strict_positif_cell_line_col(19, colonne)
 
-        taille_texte_numero_noeud = Function_recupere_integer_strict_positif_cell_line_col(demi_largeur_4, colonne)
+        taille_texte_numero_noeud = Function_recupere_integer_strict_positif_cell_line_col(20, colonne)
 
         coeff_largeur_trait_flux = Function_recupere_integer_strict_positif_cell_line_col(21, colonne)
 

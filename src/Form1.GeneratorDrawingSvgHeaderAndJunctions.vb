@@ -104,19 +104,19 @@ Partial Public Class Form1
             If pipo_int_1 > 70 Then
                 couleur_trait = "orange" : GoTo couleur_determinee
             End If
-            If pipo_int_1 > demi_largeur_19 Then
+            If pipo_int_1 > 60 Then
                 couleur_trait = "gold" : GoTo couleur_determinee
             End If
-            If pipo_int_1 > demi_largeur_17 Then
+            If pipo_int_1 > 50 Then
                 couleur_trait = "khaki" : GoTo couleur_determinee
             End If
-            If pipo_int_1 > demi_largeur_trait_legende_40 Then
+            If pipo_int_1 > 40 Then
                 couleur_trait = "yellow" : GoTo couleur_determinee
             End If
             If pipo_int_1 > 30 Then
                 couleur_trait = "limegreen" : GoTo couleur_determinee
             End If
-            If pipo_int_1 > demi_largeur_4 Then
+            If pipo_int_1 > 20 Then
                 couleur_trait = "lawngreen" : GoTo couleur_determinee
             End If
             If pipo_int_1 > 10 Then
@@ -219,7 +219,7 @@ couleur_determinee:
 
             ' Set after the arrows and before the value loop, which reads it. The zone names later
             ' switch it to 90.
-            .taille_texte = demi_largeur_4 'pour le tracé des valeurs du desir de mobilité (au début)
+            .taille_texte = 20 'pour le tracé des valeurs du desir de mobilité (au début)
 
         End With
 
@@ -317,7 +317,7 @@ couleur_determinee:
                     .id_noeud = .noeud_id_de_la_zone_row_zone(.j)
 
                     ' The label sits 50 right of and 20 below the zone's node.
-                    .ligne_as_string = "<text x=" & Chr(34) & .noeud(.row_noeud_du_id_noeud(.id_noeud)).x_pour_affichage + demi_largeur_17 & Chr(34) & " y=" & Chr(34) & .noeud(.row_noeud_du_id_noeud(.id_noeud)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & .taille_texte & "px" & Chr(34) & ">"
+                    .ligne_as_string = "<text x=" & Chr(34) & .noeud(.row_noeud_du_id_noeud(.id_noeud)).x_pour_affichage + 50 & Chr(34) & " y=" & Chr(34) & .noeud(.row_noeud_du_id_noeud(.id_noeud)).y_pour_affichage + 20 & Chr(34) & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & .taille_texte & "px" & Chr(34) & ">"
                     .ligne_as_string &= "Zone " & .j & ""
 
                     .ligne_as_string &= "</text>"

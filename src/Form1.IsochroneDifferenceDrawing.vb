@@ -36,15 +36,15 @@ Partial Public Class Form1
 				Me.couleur_trait = "tomato"
 			ElseIf pipo_int_1 > 70 Then
 				Me.couleur_trait = "orange"
-			ElseIf pipo_int_1 > demi_largeur_19 Then
+			ElseIf pipo_int_1 > 60 Then
 				Me.couleur_trait = "gold"
-			ElseIf pipo_int_1 > demi_largeur_17 Then
+			ElseIf pipo_int_1 > 50 Then
 				Me.couleur_trait = "khaki"
-			ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+			ElseIf pipo_int_1 > 40 Then
 				Me.couleur_trait = "yellow"
 			ElseIf pipo_int_1 > 30 Then
 				Me.couleur_trait = "limegreen"
-			ElseIf pipo_int_1 > demi_largeur_4 Then
+			ElseIf pipo_int_1 > 20 Then
 				couleur_trait = "lawngreen"
 			ElseIf pipo_int_1 > 10 Then
 				couleur_trait = "palegreen"
@@ -356,11 +356,11 @@ Partial Public Class Form1
 				End If
 				' Node thresholds are ±30 s, wider than the ±15 s used on links.
 				If pipo_double_1 > 30 Then
-					ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 10 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + demi_largeur_4 & """" + " stroke=" & """" & "red" & """" + " font-size=" & """" & taille_texte_numero_noeud + 15 & "px" & """" + ">"
+					ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 10 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + 20 & """" + " stroke=" & """" & "red" & """" + " font-size=" & """" & taille_texte_numero_noeud + 15 & "px" & """" + ">"
 				ElseIf pipo_double_1 < -30 Then
-					ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 10 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + demi_largeur_4 & """" + " stroke=" & """" & "green" & """" + " font-size=" & """" & taille_texte_numero_noeud + 15 & "px" & """" + ">"
+					ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 10 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + 20 & """" + " stroke=" & """" & "green" & """" + " font-size=" & """" & taille_texte_numero_noeud + 15 & "px" & """" + ">"
 				Else
-					ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 10 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + demi_largeur_4 & """" + " stroke=" & """" & "grey" & """" + " font-size=" & """" & taille_texte_numero_noeud + 15 & "px" & """" + ">"
+					ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 10 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + 20 & """" + " stroke=" & """" & "grey" & """" + " font-size=" & """" & taille_texte_numero_noeud + 15 & "px" & """" + ">"
 				End If
 				ligne_as_string = ligne_as_string + duree_en_texte & ""
 				ligne_as_string = ligne_as_string + "</text>"
@@ -370,12 +370,12 @@ Partial Public Class Form1
 
 		' Zone labels use a fixed 50 px font and are offset 50 px right and 20 px down from the
 		' node.
-		taille_texte = demi_largeur_17
+		taille_texte = 50
 		For j = 1 To row_max_zone
 			' A zone whose node row is 0 has no node to place a label on, so it is skipped.
 			If zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) AndAlso noeud_row_de_la_zone_row_zone(j) > 0 Then
 				row_i_noeud = noeud_row_de_la_zone_row_zone(j)
-				ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + demi_largeur_17 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + demi_largeur_4 & """" + " stroke=" & """" & "lightgrey" & """" + " font-size=" & """" & taille_texte & "px" & """" + ">"
+				ligne_as_string = "<text " + "x=" & """" & noeud(row_i_noeud).x_pour_affichage + 50 & """" & " y=" & """" & noeud(row_i_noeud).y_pour_affichage + 20 & """" + " stroke=" & """" & "lightgrey" & """" + " font-size=" & """" & taille_texte & "px" & """" + ">"
 				ligne_as_string = ligne_as_string + "Zone " & j & ""
 				ligne_as_string = ligne_as_string + "</text>"
 				writer.WriteLine(ligne_as_string)

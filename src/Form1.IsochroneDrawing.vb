@@ -37,15 +37,15 @@ Partial Public Class Form1
                 couleur_trait = "tomato"
             ElseIf pipo_int_1 > 70 Then
                 couleur_trait = "orange"
-            ElseIf pipo_int_1 > demi_largeur_19 Then
+            ElseIf pipo_int_1 > 60 Then
                 couleur_trait = "gold"
-            ElseIf pipo_int_1 > demi_largeur_17 Then
+            ElseIf pipo_int_1 > 50 Then
                 couleur_trait = "khaki"
-            ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+            ElseIf pipo_int_1 > 40 Then
                 couleur_trait = "yellow"
             ElseIf pipo_int_1 > 30 Then
                 couleur_trait = "limegreen"
-            ElseIf pipo_int_1 > demi_largeur_4 Then
+            ElseIf pipo_int_1 > 20 Then
                 couleur_trait = "lawngreen"
             ElseIf pipo_int_1 > 10 Then
                 couleur_trait = "palegreen"
@@ -120,15 +120,15 @@ Partial Public Class Form1
                     couleur_trait = "tomato"
                 ElseIf pipo_int_1 > 70 Then
                     couleur_trait = "orange"
-                ElseIf pipo_int_1 > demi_largeur_19 Then
+                ElseIf pipo_int_1 > 60 Then
                     couleur_trait = "gold"
-                ElseIf pipo_int_1 > demi_largeur_17 Then
+                ElseIf pipo_int_1 > 50 Then
                     couleur_trait = "khaki"
-                ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+                ElseIf pipo_int_1 > 40 Then
                     couleur_trait = "yellow"
                 ElseIf pipo_int_1 > 30 Then
                     couleur_trait = "limegreen"
-                ElseIf pipo_int_1 > demi_largeur_4 Then
+                ElseIf pipo_int_1 > 20 Then
                     couleur_trait = "lawngreen"
                 ElseIf pipo_int_1 > 10 Then
                     couleur_trait = "palegreen"
@@ -289,7 +289,7 @@ Partial Public Class Form1
                 End If
 
                 ligne_as_string = "<text x=" & Chr(34) & CStr(noeud(row_i_noeud).x_pour_affichage + 10) & Chr(34)
-                ligne_as_string = ligne_as_string & " y=" & Chr(34) & CStr(noeud(row_i_noeud).y_pour_affichage + demi_largeur_4) & Chr(34)
+                ligne_as_string = ligne_as_string & " y=" & Chr(34) & CStr(noeud(row_i_noeud).y_pour_affichage + 20) & Chr(34)
                 ligne_as_string = ligne_as_string & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & CStr(taille_texte_numero_noeud + 15) & "px" & Chr(34) & ">"
                 ligne_as_string = ligne_as_string & duree_en_texte & "</text>"
                 objWriter.WriteLine(ligne_as_string)
@@ -297,14 +297,14 @@ Partial Public Class Form1
         Next row_i_noeud
 
         'AFFICHAGE DES NUMERO DE ZONE
-        taille_texte = demi_largeur_17
+        taille_texte = 50
         For j = 1 To row_max_zone
             ' Zones with no node row (0) are skipped, since row 0 would not place the label on a
             ' zone node.
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) = True AndAlso noeud_row_de_la_zone_row_zone(j) > 0 Then
                 row_i_noeud = noeud_row_de_la_zone_row_zone(j)
-                ligne_as_string = "<text x=" & Chr(34) & CStr(noeud(row_i_noeud).x_pour_affichage + demi_largeur_17) & Chr(34)
-                ligne_as_string = ligne_as_string & " y=" & Chr(34) & CStr(noeud(row_i_noeud).y_pour_affichage + demi_largeur_4) & Chr(34)
+                ligne_as_string = "<text x=" & Chr(34) & CStr(noeud(row_i_noeud).x_pour_affichage + 50) & Chr(34)
+                ligne_as_string = ligne_as_string & " y=" & Chr(34) & CStr(noeud(row_i_noeud).y_pour_affichage + 20) & Chr(34)
                 ligne_as_string = ligne_as_string & " stroke=" & Chr(34) & "grey" & Chr(34) & " font-size=" & Chr(34) & CStr(taille_texte) & "px" & Chr(34) & ">"
                 ligne_as_string = ligne_as_string & "Zone " & CStr(j) & "</text>"
                 objWriter.WriteLine(ligne_as_string)

@@ -22,7 +22,7 @@ Partial Public Class Form1
 
         ' Row 1 is the header, since every scan starts at row 2. The nbre_max_troncons + 5 rows
         ' leave the room that the connector rows written at 215 also use.
-        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nbre_max_troncons + 5, 340, nom_du_fichier_csv_sans_l_extension)
+        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nbre_max_troncons + 5, nombre_de_colonnes_max_des_fichiers_csv, nom_du_fichier_csv_sans_l_extension)
 
         ' A row whose geometry cell contains "EMPTY" is reported as critical before any counting
         ' starts.

@@ -5,12 +5,6 @@ Imports System.IO
 Partial Public Class Form1
 	Inherits System.Windows.Forms.Form
 
-	''' <summary>
-	''' These four values also serve as the 20, 40, 50 and 60 percent thresholds of the load colour
-	''' scale. Changing one shifts a colour band as well as any width or offset that uses it.
-	''' </summary>
-	Private Const demi_largeur_4 As Integer = 20
-	Private Const demi_largeur_19 As Integer = 60
 	Private Const demi_largeur_trait_legende_40 As Integer = 40
 
 
@@ -61,15 +55,15 @@ Partial Public Class Form1
 				couleur_trait = "tomato"
 			ElseIf pipo_int_1 > 70 Then
 				couleur_trait = "orange"
-			ElseIf pipo_int_1 > demi_largeur_19 Then
+			ElseIf pipo_int_1 > 60 Then
 				couleur_trait = "gold"
-			ElseIf pipo_int_1 > demi_largeur_17 Then
+			ElseIf pipo_int_1 > 50 Then
 				couleur_trait = "khaki"
-			ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+			ElseIf pipo_int_1 > 40 Then
 				couleur_trait = "yellow"
 			ElseIf pipo_int_1 > 30 Then
 				couleur_trait = "limegreen"
-			ElseIf pipo_int_1 > demi_largeur_4 Then
+			ElseIf pipo_int_1 > 20 Then
 				couleur_trait = "lawngreen"
 			ElseIf pipo_int_1 > 10 Then
 				couleur_trait = "palegreen"
@@ -118,15 +112,15 @@ Partial Public Class Form1
 					couleur_trait = "tomato"
 				ElseIf pipo_int_1 > 70 Then
 					couleur_trait = "orange"
-				ElseIf pipo_int_1 > demi_largeur_19 Then
+				ElseIf pipo_int_1 > 60 Then
 					couleur_trait = "gold"
-				ElseIf pipo_int_1 > demi_largeur_17 Then
+				ElseIf pipo_int_1 > 50 Then
 					couleur_trait = "khaki"
-				ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+				ElseIf pipo_int_1 > 40 Then
 					couleur_trait = "yellow"
 				ElseIf pipo_int_1 > 30 Then
 					couleur_trait = "limegreen"
-				ElseIf pipo_int_1 > demi_largeur_4 Then
+				ElseIf pipo_int_1 > 20 Then
 					couleur_trait = "lawngreen"
 				ElseIf pipo_int_1 > 10 Then
 					couleur_trait = "palegreen"
@@ -311,7 +305,7 @@ Partial Public Class Form1
 
 			If noeud(row_noeud_du_id_noeud(id)).noeud_existe Then
 				If noeud(row_noeud_du_id_noeud(id)).de_construction = False Then
-					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
+					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
 					ligne_as_string = ligne_as_string & id & ""
 					ligne_as_string = ligne_as_string & "</text>"
 					writer.WriteLine(ligne_as_string)
@@ -325,7 +319,7 @@ Partial Public Class Form1
 		' ----------------------------------------------------------------
 		' ----------------------------------------------------------------
 
-		taille_texte = demi_largeur_17
+		taille_texte = 50
 
 		' Zone rows whose node id is 0 or less are skipped.
 		For j = 1 To row_max_zone
@@ -333,7 +327,7 @@ Partial Public Class Form1
 				If noeud_id_de_la_zone_row_zone(j) > 0 Then
 					id_noeud = noeud_id_de_la_zone_row_zone(j)
 
-					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
+					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
 					ligne_as_string = ligne_as_string & "Zone " & j & ""
 					ligne_as_string = ligne_as_string & "</text>"
 					writer.WriteLine(ligne_as_string)
@@ -381,15 +375,15 @@ Partial Public Class Form1
 				couleur_trait = "tomato"
 			ElseIf pipo_int_1 > 70 Then
 				couleur_trait = "orange"
-			ElseIf pipo_int_1 > demi_largeur_19 Then
+			ElseIf pipo_int_1 > 60 Then
 				couleur_trait = "gold"
-			ElseIf pipo_int_1 > demi_largeur_17 Then
+			ElseIf pipo_int_1 > 50 Then
 				couleur_trait = "khaki"
-			ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+			ElseIf pipo_int_1 > 40 Then
 				couleur_trait = "yellow"
 			ElseIf pipo_int_1 > 30 Then
 				couleur_trait = "limegreen"
-			ElseIf pipo_int_1 > demi_largeur_4 Then
+			ElseIf pipo_int_1 > 20 Then
 				couleur_trait = "lawngreen"
 			ElseIf pipo_int_1 > 10 Then
 				couleur_trait = "palegreen"
@@ -435,15 +429,15 @@ Partial Public Class Form1
 					couleur_trait = "tomato"
 				ElseIf pipo_int_1 > 70 Then
 					couleur_trait = "orange"
-				ElseIf pipo_int_1 > demi_largeur_19 Then
+				ElseIf pipo_int_1 > 60 Then
 					couleur_trait = "gold"
-				ElseIf pipo_int_1 > demi_largeur_17 Then
+				ElseIf pipo_int_1 > 50 Then
 					couleur_trait = "khaki"
-				ElseIf pipo_int_1 > demi_largeur_trait_legende_40 Then
+				ElseIf pipo_int_1 > 40 Then
 					couleur_trait = "yellow"
 				ElseIf pipo_int_1 > 30 Then
 					couleur_trait = "limegreen"
-				ElseIf pipo_int_1 > demi_largeur_4 Then
+				ElseIf pipo_int_1 > 20 Then
 					couleur_trait = "lawngreen"
 				ElseIf pipo_int_1 > 10 Then
 					couleur_trait = "palegreen"
@@ -611,7 +605,7 @@ Partial Public Class Form1
 
 			If noeud(row_noeud_du_id_noeud(id)).noeud_existe Then
 				If noeud(row_noeud_du_id_noeud(id)).de_construction = False Then
-					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
+					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & """ y=""" & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20 & """ stroke=""grey"" font-size=""" & taille_texte_numero_noeud & "px"">"
 					ligne_as_string = ligne_as_string & id & ""
 					ligne_as_string = ligne_as_string & "</text>"
 					writer.WriteLine(ligne_as_string)
@@ -625,7 +619,7 @@ Partial Public Class Form1
 		' ----------------------------------------------------------------
 		' ----------------------------------------------------------------
 
-		taille_texte = demi_largeur_17
+		taille_texte = 50
 
 		' Zone rows with no node id are skipped.
 		For j = 1 To row_max_zone
@@ -633,7 +627,7 @@ Partial Public Class Form1
 				If noeud_id_de_la_zone_row_zone(j) > 0 Then
 					id_noeud = noeud_id_de_la_zone_row_zone(j)
 
-					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
+					ligne_as_string = "<text " & "x=""" & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50 & """ y=""" & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20 & """ stroke=""grey"" font-size=""" & taille_texte & "px"">"
 					ligne_as_string = ligne_as_string & "Zone " & j & ""
 					ligne_as_string = ligne_as_string & "</text>"
 					writer.WriteLine(ligne_as_string)

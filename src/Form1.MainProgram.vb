@@ -52,9 +52,9 @@ Partial Public Class Form1
         ' "<parent>\_res\R_7_P_<day stamp>". The QGIS root is stamped to the day, while the SVG
         ' folder below is stamped to the minute.
         dossier_racine_output_result_qgis = dossier_parent_identifie & "\_" & column_folder_text(10) & "\" & file_name_text_run & "_" & Numero_du_run_as_str & "_" & periode_hpm_hps_jo_as_string & "_" & date_nom_fichier_sans_les_heures
-        dossier_reseau_output_svg = dossier_parent_identifie & "\_" & column_folder_text(col_hpm) & "\" & column_folder_text(39) & "_" & periode_hpm_hps_jo_as_string & "_" & Numero_du_run_as_str & "_" & date_nom_fichier_avec_les_minutes
-        dossier_reseau_output_arbos_svg = dossier_reseau_output_svg & "\" & column_folder_text(demi_largeur_trait_legende_40)
-        prefixe_fichier_resultat_as_string = column_folder_text(demi_largeur_14)
+        dossier_reseau_output_svg = dossier_parent_identifie & "\_" & column_folder_text(11) & "\" & column_folder_text(39) & "_" & periode_hpm_hps_jo_as_string & "_" & Numero_du_run_as_str & "_" & date_nom_fichier_avec_les_minutes
+        dossier_reseau_output_arbos_svg = dossier_reseau_output_svg & "\" & column_folder_text(40)
+        prefixe_fichier_resultat_as_string = column_folder_text(42)
 
         ' file_name_text_scen holds column 43. The delta file names further down read
         ' column_folder_text(43) directly, so both give the same text.
@@ -256,7 +256,7 @@ Partial Public Class Form1
         ' The same network table is written under three names that differ only by their prefix.
         Call Fichier_qgis_reseau(dossier_qgis_7_save_input & "\" & file_name_reseau_csv & Numero_du_run_as_str & "_" & date_nom_fichier_sans_les_minutes & extension_csv)
         Call Fichier_qgis_reseau(dossier_qgis_7_save_input & "\" & column_folder_text(32) & "_" & file_name_reseau_csv & Numero_du_run_as_str & "_" & date_nom_fichier_sans_les_minutes & extension_csv)
-        Call Fichier_qgis_reseau(dossier_qgis_7_save_input & "\" & column_folder_text(demi_largeur_11) & file_name_reseau_csv & Numero_du_run_as_str & "_" & date_nom_fichier_sans_les_minutes & extension_csv)
+        Call Fichier_qgis_reseau(dossier_qgis_7_save_input & "\" & column_folder_text(33) & file_name_reseau_csv & Numero_du_run_as_str & "_" & date_nom_fichier_sans_les_minutes & extension_csv)
 
         ' Only sub-parent modes used in the matrices get a network file. The same guard recurs for
         ' every per-mode output below.
@@ -340,7 +340,7 @@ Partial Public Class Form1
                     If sub_parent_mode_utilise_dans_les_matrices(type_sub_parent_i) = True Then
                         For row_arbo_i = 0 To nombre_d_arbo
                             If row_arbo_i > 0 Then
-                                Call Fichier_qgis_par_scenario_csv_troncons_arbo_TV_VL_PL_si_non_nul(sous_dossier_5_arbo_troncons & "\" & column_folder_text(23) & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "\" & prefixe_4_nom_fichier_arbo_pour_qgis & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "_" & column_folder_text(demi_largeur_4) & "_" & link_1_fixe(row_link_de_l_arbo(row_arbo_i)).id_qgis_link & extension_csv, row_arbo_i, type_sub_parent_i)
+                                Call Fichier_qgis_par_scenario_csv_troncons_arbo_TV_VL_PL_si_non_nul(sous_dossier_5_arbo_troncons & "\" & column_folder_text(23) & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "\" & prefixe_4_nom_fichier_arbo_pour_qgis & "_" & type_sub_parent_link_autorization_veh(type_sub_parent_i).name_as_string & "_" & column_folder_text(20) & "_" & link_1_fixe(row_link_de_l_arbo(row_arbo_i)).id_qgis_link & extension_csv, row_arbo_i, type_sub_parent_i)
                             End If
                         Next
 
@@ -389,15 +389,15 @@ Partial Public Class Form1
                 Call Fichier_qgis_par_scenario_csv_troncons_comptages(dossier_qgis_3_troncons & "\" & prefixe_nom_fichier_troncons_csv_qgis & "_" & column_folder_text(92) & "_plus.csv")
             End If
 
-            ' One zone file without a suffix, plus nine built from columns 54, demi_largeur_17 and
+            ' One zone file without a suffix, plus nine built from columns 54, 50 and
             ' 51, each crossed with columns 102, 103 and 104.
             Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & extension_csv)
             Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(54) & "_" & column_folder_text(102) & extension_csv)
             Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(54) & "_" & column_folder_text(103) & extension_csv)
             Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(54) & "_" & column_folder_text(104) & extension_csv)
-            Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(demi_largeur_17) & "_" & column_folder_text(102) & extension_csv)
-            Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(demi_largeur_17) & "_" & column_folder_text(103) & extension_csv)
-            Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(demi_largeur_17) & "_" & column_folder_text(104) & extension_csv)
+            Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(50) & "_" & column_folder_text(102) & extension_csv)
+            Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(50) & "_" & column_folder_text(103) & extension_csv)
+            Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(50) & "_" & column_folder_text(104) & extension_csv)
             Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(51) & "_" & column_folder_text(102) & extension_csv)
             Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(51) & "_" & column_folder_text(103) & extension_csv)
             Call Fichier_qgis_par_scenario_noeuds_zones_csv_resultats_colonnes_a_refaire_ne_marche_plus(dossier_qgis_3_zones & "\" & prefixe_4_nom_fichier_noeuds_pour_qgis & "_" & column_folder_text(51) & "_" & column_folder_text(104) & extension_csv)

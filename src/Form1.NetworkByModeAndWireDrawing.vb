@@ -2,10 +2,6 @@ Imports System.IO
 Partial Public Class Form1
     Inherits Form
 
-    ''' <summary>
-    ''' Zone labels use CInt(50 / 3) = 17px text.
-    ''' </summary>
-    Private Const demi_largeur_17 As Integer = 50
 
 #Region "Reseau"
 
@@ -430,7 +426,7 @@ Partial Public Class Form1
 
 
         ' affichage des zones (migration svg)
-        taille_texte = demi_largeur_17
+        taille_texte = 50
         For j = 1 To row_max_zone '14 avril 2023
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) Then
                 ' Zones without a node id are skipped. Labels show the zone row j.

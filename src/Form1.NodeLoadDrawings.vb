@@ -488,7 +488,7 @@ noeud_suivant_pour_les_cercles:
                             pippox_double = pippox_double * 120
                             demi_largeur_du_noeud = CInt(Fix(pippox_double * coeff_mult_largeur_trait_dbl(scenario_i)))
                             taille_texte = demi_largeur_du_noeud
-                            ligne_as_string = "<text x=""" & CStr(noeud(row_i_noeud).x_pour_affichage - demi_largeur_trait_legende_40) & """ y=""" & CStr(noeud(row_i_noeud).y_pour_affichage + demi_largeur_4) & """ stroke=""grey"" font-size=""" & CStr(taille_texte) & "px"">"
+                            ligne_as_string = "<text x=""" & CStr(noeud(row_i_noeud).x_pour_affichage - 40) & """ y=""" & CStr(noeud(row_i_noeud).y_pour_affichage + 20) & """ stroke=""grey"" font-size=""" & CStr(taille_texte) & "px"">"
                             ligne_as_string = ligne_as_string & CStr(Math.Truncate(100 * ((charge_row_noeud(row_i_noeud, scenario_i) - charge_row_noeud(row_i_noeud, 1)) / charge_row_noeud(row_i_noeud, 1)))) & " %"
                             ligne_as_string = ligne_as_string & "</text>"
                             writer.WriteLine(ligne_as_string)

@@ -284,10 +284,10 @@ Partial Public Class Form1
                     ' ends at index row_max_zone + taille_supp_de_fichier_matrice - 1, the last
                     ' index of the array.
                     For ligne = 0 To row_max_zone + taille_supp_de_fichier_matrice - 5
-                        If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 2))) Then
+                        If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_premiere_valeur_matrice + ligne, colonne_des_numeros_zones))) Then
                             ' This counts the rows that have a non-empty origin id in column 2.
                             nombre_de_destinations_de_la_matrice_csv(num_matrice_trips_i) = nombre_de_destinations_de_la_matrice_csv(num_matrice_trips_i) + 1
-                            id_noeud_depart = contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 2)
+                            id_noeud_depart = contenu_du_fichier_txt_csv_en_tableau(ligne_premiere_valeur_matrice + ligne, colonne_des_numeros_zones)
                             ' Ids above num_id_noeud_max are only logged, so the flag array and
                             ' row_noeud_du_id_noeud are never indexed past their range.
                             If (id_noeud_depart <= num_id_noeud_max) Then
@@ -304,8 +304,8 @@ Partial Public Class Form1
 
                     Affichage_verbose_log_fenetre_log_retour_ligne(True, True, False, " - Destination(s) : ") '### VERBOSE ###
                     For colonne = 0 To row_max_zone + taille_supp_de_fichier_matrice - 5
-                        If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(2, 4 + colonne))) Then
-                            id_noeud_arrivee = contenu_du_fichier_txt_csv_en_tableau(2, 4 + colonne)
+                        If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_des_numeros_zones, colonne_premiere_valeur_matrice + colonne))) Then
+                            id_noeud_arrivee = contenu_du_fichier_txt_csv_en_tableau(ligne_des_numeros_zones, colonne_premiere_valeur_matrice + colonne)
                             If (id_noeud_arrivee <= num_id_noeud_max) Then
                                 If (noeud(row_noeud_du_id_noeud(id_noeud_arrivee)).noeud_existe And noeud(row_noeud_du_id_noeud(id_noeud_arrivee)).est_une_zone) Then
                                     noeud_de_la_matrice_existe_dans_la_liste_des_noeuds_generateurs(id_noeud_arrivee) = True
@@ -323,20 +323,20 @@ Partial Public Class Form1
                     Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "Number of OD in the file matrice csv : " & nombre_de_destinations_de_la_matrice_csv(num_matrice_trips_i)) '### VERBOSE ###
 
                     For ligne = 0 To row_max_zone + taille_supp_de_fichier_matrice - 5
-                        If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 2)) Then
-                            id_noeud_depart = contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 2)
+                        If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_premiere_valeur_matrice + ligne, colonne_des_numeros_zones)) Then
+                            id_noeud_depart = contenu_du_fichier_txt_csv_en_tableau(ligne_premiere_valeur_matrice + ligne, colonne_des_numeros_zones)
                             If (id_noeud_depart <= num_id_noeud_max AndAlso noeud_de_la_matrice_existe_dans_la_liste_des_noeuds_generateurs(id_noeud_depart)) Then
                                 row_zone_depart = noeud(row_noeud_du_id_noeud(id_noeud_depart)).row_zone
                                 For colonne = 0 To row_max_zone + taille_supp_de_fichier_matrice - 5
-                                    If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(2, 4 + colonne))) Then
-                                        id_noeud_arrivee = contenu_du_fichier_txt_csv_en_tableau(2, 4 + colonne)
+                                    If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_des_numeros_zones, colonne_premiere_valeur_matrice + colonne))) Then
+                                        id_noeud_arrivee = contenu_du_fichier_txt_csv_en_tableau(ligne_des_numeros_zones, colonne_premiere_valeur_matrice + colonne)
                                         If (id_noeud_arrivee <= num_id_noeud_max AndAlso noeud_de_la_matrice_existe_dans_la_liste_des_noeuds_generateurs(id_noeud_arrivee)) Then
                                             row_zone_arrivee = noeud(row_noeud_du_id_noeud(id_noeud_arrivee)).row_zone
                                             ' Intra-zone cells are skipped, so the diagonal stays
                                             ' at the 0 set above.
                                             If (row_zone_depart <> row_zone_arrivee) Then
-                                                If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 4 + colonne))) Then
-                                                    pipo_double_0 = contenu_du_fichier_txt_csv_en_tableau(4 + ligne, 4 + colonne)
+                                                If (Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(ligne_premiere_valeur_matrice + ligne, colonne_premiere_valeur_matrice + colonne))) Then
+                                                    pipo_double_0 = contenu_du_fichier_txt_csv_en_tableau(ligne_premiere_valeur_matrice + ligne, colonne_premiere_valeur_matrice + colonne)
                                                     ' coeff_mult_matrix is a percentage. For example,
                                                     ' 250 trips at 80 gives 200.
                                                     pipo_double_0 = pipo_double_0 * type_input_trips_mode(num_matrice_trips_i).coeff_mult_matrix / 100

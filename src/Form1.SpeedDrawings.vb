@@ -59,15 +59,15 @@ Partial Public Class Form1
                 ' and zone connectors keep gainsboro whatever their speed.
                 If (pipo_int_1 < 10) Then
                     couleur_trait = "black"
-                ElseIf (pipo_int_1 < demi_largeur_4) Then
+                ElseIf (pipo_int_1 < 20) Then
                     couleur_trait = "darkred"
                 ElseIf (pipo_int_1 < 30) Then
                     couleur_trait = "red"
-                ElseIf (pipo_int_1 < demi_largeur_trait_legende_40) Then
+                ElseIf (pipo_int_1 < 40) Then
                     couleur_trait = "tomato"
-                ElseIf (pipo_int_1 < demi_largeur_17) Then
+                ElseIf (pipo_int_1 < 50) Then
                     couleur_trait = "orange"
-                ElseIf (pipo_int_1 < demi_largeur_19) Then
+                ElseIf (pipo_int_1 < 60) Then
                     couleur_trait = "gold"
                 ElseIf (pipo_int_1 < 70) Then
                     couleur_trait = "khaki"
@@ -120,7 +120,7 @@ Partial Public Class Form1
 
         ' The speed labels use 60px text. taille_texte is set before the loop because the zone
         ' labels reuse it later with another size.
-        taille_texte = demi_largeur_19
+        taille_texte = 60
         ' Only links open to traffic in this scenario with a positive free-flow speed get a label.
         ' Zone connectors are included.
         For i = 1 To row_max_link
@@ -210,14 +210,14 @@ Partial Public Class Form1
 
         For id = 1 To num_id_noeud_max
             If noeud(row_noeud_du_id_noeud(id)).noeud_existe Then
-                ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte_numero_noeud & "px"">"
+                ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte_numero_noeud & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
                 writer.WriteLine(ligne_as_string)
             End If
         Next
 
-        taille_texte = demi_largeur_17
+        taille_texte = 50
 
         For j = 1 To row_max_zone
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) Then
@@ -225,7 +225,7 @@ Partial Public Class Form1
                 ' j, not the node id.
                 If noeud_id_de_la_zone_row_zone(j) > 0 Then
                     id_noeud = noeud_id_de_la_zone_row_zone(j)
-                    ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte & "px"">"
+                    ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte & "px"">"
                     ligne_as_string = ligne_as_string & "Zone " & j
                     ligne_as_string = ligne_as_string & "</text>"
                     writer.WriteLine(ligne_as_string)
@@ -273,15 +273,15 @@ Partial Public Class Form1
             If link_2_suite(scenario_i, i).est_ouvert_a_la_circulation_des_veh_VL_PL And Not link_1_fixe(i).connecte_une_zone Then
                 If (pipo_int_1 < 10) Then
                     couleur_trait = "black"
-                ElseIf (pipo_int_1 < demi_largeur_4) Then
+                ElseIf (pipo_int_1 < 20) Then
                     couleur_trait = "darkred"
                 ElseIf (pipo_int_1 < 30) Then
                     couleur_trait = "red"
-                ElseIf (pipo_int_1 < demi_largeur_trait_legende_40) Then
+                ElseIf (pipo_int_1 < 40) Then
                     couleur_trait = "tomato"
-                ElseIf (pipo_int_1 < demi_largeur_17) Then
+                ElseIf (pipo_int_1 < 50) Then
                     couleur_trait = "orange"
-                ElseIf (pipo_int_1 < demi_largeur_19) Then
+                ElseIf (pipo_int_1 < 60) Then
                     couleur_trait = "gold"
                 ElseIf (pipo_int_1 < 70) Then
                     couleur_trait = "khaki"
@@ -327,7 +327,7 @@ Partial Public Class Form1
             writer.WriteLine(ligne_as_string)
         Next i
 
-        taille_texte = demi_largeur_19
+        taille_texte = 60
         ' Only open links with a positive loaded speed get a label.
         For i = 1 To row_max_link
             ' voir simulation 1
@@ -409,14 +409,14 @@ Partial Public Class Form1
 
         For id = 1 To num_id_noeud_max
             If noeud(row_noeud_du_id_noeud(id)).noeud_existe Then
-                ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte_numero_noeud & "px"">"
+                ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).x_pour_affichage + 10 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id)).y_pour_affichage + 20 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte_numero_noeud & "px"">"
                 ligne_as_string = ligne_as_string & id
                 ligne_as_string = ligne_as_string & "</text>"
                 writer.WriteLine(ligne_as_string)
             End If
         Next
 
-        taille_texte = demi_largeur_17
+        taille_texte = 50
 
         For j = 1 To row_max_zone
             If zone_existe_row_ne_sert_a_rien_faire_par_scenario(j) Then
@@ -424,7 +424,7 @@ Partial Public Class Form1
                 ' node id.
                 If noeud_id_de_la_zone_row_zone(j) > 0 Then
                     id_noeud = noeud_id_de_la_zone_row_zone(j)
-                    ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + demi_largeur_17 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + demi_largeur_4 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte & "px"">"
+                    ligne_as_string = "<text x=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).x_pour_affichage + 50 & Chr(34) & " y=" & Chr(34) & noeud(row_noeud_du_id_noeud(id_noeud)).y_pour_affichage + 20 & Chr(34) & " stroke=""black"" font-size=""" & taille_texte & "px"">"
                     ligne_as_string = ligne_as_string & "Zone " & j
                     ligne_as_string = ligne_as_string & "</text>"
                     writer.WriteLine(ligne_as_string)

@@ -32,9 +32,7 @@ Partial Public Class Form1
     '
     '    constantes, variables et types propres à une exploitation d'un modèle de traffic urbain 
     '
-    Const demi_largeur_5 As Integer = 25
 
-    Const demi_largeur_14 As Integer = 42
 
 
 
@@ -122,7 +120,7 @@ Partial Public Class Form1
             Proc_warning_critical_and_termination("There is no file " & nom_du_fichier_csv_sans_l_extension & extension_csv)
         End If
 
-        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(16, col_hpm, nom_du_fichier_csv_sans_l_extension)
+        Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(16, 11, nom_du_fichier_csv_sans_l_extension)
 
         Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "------------- VEHICLE SUB PARENT TYPES -------------------------------------")
         Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, nom_du_fichier_csv_sans_l_extension & extension_csv)
@@ -235,7 +233,7 @@ Partial Public Class Form1
         nbr_of_matrices_trips_input_utilisees = 0
         ' Counts the rows whose name in column 2 is filled, and the arrays below are sized from
         ' this count.
-        For ligne = 1 To 10
+        For ligne = 1 To nbr_max_of_trips_matrix
             cell_string = contenu_du_fichier_txt_csv_en_tableau(1 + ligne, colonne + 1)
             If Cell_pas_vide(cell_string) Then
                 nbr_of_matrices_trips_input_utilisees += 1
@@ -286,7 +284,7 @@ Partial Public Class Form1
         num_matrice_trips_i = 0
         num_matrice_a_caler = 0
 
-        For ligne = 1 To 10
+        For ligne = 1 To nbr_max_of_trips_matrix
             ' A row with a name but no multiplier was counted above but is skipped here. Its slot
             ' keeps the defaults set earlier, including la_matrice_existe = False. That flag, not
             ' the array length, tells which slots hold a trip type.
@@ -419,8 +417,7 @@ Partial Public Class Form1
 
         '0 pas de creation de fichier , 1 = creation de fichier arbo seulement  ,  2 = creation des fichiers data_xls et data_xlsx
         creer_les_fichiers_arbo_0_1_2 = 0 'defaut
-        ' demi_largeur_5 is 25, so this reads row 25 of the settings file.
-        cell_string = contenu_du_fichier_txt_csv_en_tableau(demi_largeur_5, colonne)
+        cell_string = contenu_du_fichier_txt_csv_en_tableau(25, colonne)
         If Cell_pas_vide(cell_string) Then
             creer_les_fichiers_arbo_0_1_2 = CType(cell_string, Integer)
         End If
@@ -460,13 +457,11 @@ Partial Public Class Form1
             Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, "Le contenu de la cellule choix periode jour n est pas valide")
         End If
 
-        ' demi_largeur_trait_legende_40 is 40, so the network file name sits on row 40, and the
-        ' message reports the same number.
-        cell_string = contenu_du_fichier_txt_csv_en_tableau(demi_largeur_trait_legende_40, colonne)
+        cell_string = contenu_du_fichier_txt_csv_en_tableau(40, colonne)
         If Cell_pas_vide(cell_string) Then
             file_name_reseau_csv = cell_string
         Else
-            Proc_warning_critical_and_termination("Line " & demi_largeur_trait_legende_40 & " in " & nom_du_fichier_csv_sans_l_extension & " - There is no network file name")
+            Proc_warning_critical_and_termination("Line " & 40 & " in " & nom_du_fichier_csv_sans_l_extension & " - There is no network file name")
         End If
 
         cell_string = contenu_du_fichier_txt_csv_en_tableau(39, colonne)
@@ -476,29 +471,27 @@ Partial Public Class Form1
             Proc_warning_critical_and_termination("Line " & 39 & " in " & nom_du_fichier_csv_sans_l_extension & " - There is no link_category file name")
         End If
 
-        ' nombre_max_de_scenarios is 41, and here it serves as the row of the zones file name.
-        cell_string = contenu_du_fichier_txt_csv_en_tableau(nombre_max_de_scenarios, colonne)
+        cell_string = contenu_du_fichier_txt_csv_en_tableau(41, colonne)
         If Cell_pas_vide(cell_string) Then
             file_name_zones_csv = cell_string
         Else
-            Proc_warning_critical_and_termination("Line " & nombre_max_de_scenarios & " in " & nom_du_fichier_csv_sans_l_extension & " - There is no zones file name")
+            Proc_warning_critical_and_termination("Line " & 41 & " in " & nom_du_fichier_csv_sans_l_extension & " - There is no zones file name")
         End If
 
-        ' demi_largeur_14 is 42. The park&ride file name on that row is optional, unlike the three
-        ' names above.
-        cell_string = contenu_du_fichier_txt_csv_en_tableau(demi_largeur_14, colonne)
+        ' The park&ride file name on row 42 is optional, unlike the three names above.
+        cell_string = contenu_du_fichier_txt_csv_en_tableau(42, colonne)
         If Cell_pas_vide(cell_string) Then
             file_name_noeuds_de_correspondance_csv = cell_string
         Else
-            Proc_warning_non_critical_without_termination("Line " & demi_largeur_14 & " in " & nom_du_fichier_csv_sans_l_extension & " - There is no park&ride file name")
+            Proc_warning_non_critical_without_termination("Line " & 42 & " in " & nom_du_fichier_csv_sans_l_extension & " - There is no park&ride file name")
         End If
 
         'comptage du nombre de scenarios (scenario pour lequel le flag de selection est positionne a 1 (une valeur differente de 1, et en particulier 0, n est pas prise en compte )
         nbre_de_scenarios = 0
-        ' Selection flags sit on rows 47 to 87 (46 + 1 to 46 + 41). AndAlso keeps CType from
+        ' Selection flags sit on rows 47 to 87. AndAlso keeps CType from
         ' running on an empty cell, which would raise InvalidCastException.
         For m = 1 To nombre_max_de_scenarios
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne)) AndAlso CType(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne), Integer) = 1 Then
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne)) AndAlso CType(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne), Integer) = 1 Then
 
                 nbre_de_scenarios += 1
             End If
@@ -515,16 +508,16 @@ Partial Public Class Form1
         For m = 1 To nombre_max_de_scenarios
             ' This test must stay identical to the one in the counting loop above, or scenario_i
             ' will run past the arrays sized from nbre_de_scenarios.
-            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne)) AndAlso CType(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne), Integer) = 1 Then
+            If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne)) AndAlso CType(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne), Integer) = 1 Then
 
                 scenario_i = scenario_i + 1
                 ' Column 4 holds the network number and column 5 the matrix number. Both must be
                 ' integers whenever the scenario is selected.
-                reseau_num(scenario_i) = CType(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne + 2), Integer)
-                matrice_numero_du_scenar(scenario_i) = CType(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne + 3), Integer)
+                reseau_num(scenario_i) = CType(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne + 2), Integer)
+                matrice_numero_du_scenar(scenario_i) = CType(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne + 3), Integer)
                 ' If several selected scenarios carry 1 in column 3, the last one wins. A value of
                 ' 0 means no scenario is flagged for comparison.
-                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne + 1)) AndAlso CType(contenu_du_fichier_txt_csv_en_tableau(46 + m, colonne + 1), Integer) = 1 Then
+                If Cell_pas_vide(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne + 1)) AndAlso CType(contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_scenario + m - 1, colonne + 1), Integer) = 1 Then
                     scenario_de_comparaison_pour_delta = scenario_i
                 End If
 
@@ -537,12 +530,12 @@ Partial Public Class Form1
         For scenario_i = 1 To nbre_de_scenarios
             ' The horizon name sits at row 126 + matrix number, so matrix 2 reads row 128. The
             ' result must stay within the 300 rows requested for this file.
-            nom_horizon_mat_as_string(scenario_i) = contenu_du_fichier_txt_csv_en_tableau(126 + matrice_numero_du_scenar(scenario_i), colonne)
+            nom_horizon_mat_as_string(scenario_i) = contenu_du_fichier_txt_csv_en_tableau(num_ligne_premiere_matrice + matrice_numero_du_scenar(scenario_i) - 1, colonne)
         Next
 
         For scenario_i = 1 To nbre_de_scenarios
             ' The network name sits at row 94 + network number, so network 3 reads row 97.
-            reseau_nom(scenario_i) = contenu_du_fichier_txt_csv_en_tableau(94 + reseau_num(scenario_i), colonne)
+            reseau_nom(scenario_i) = contenu_du_fichier_txt_csv_en_tableau(num_ligne_premier_reseau + reseau_num(scenario_i) - 1, colonne)
         Next
 
     End Sub

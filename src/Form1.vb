@@ -91,7 +91,6 @@ Partial Public Class Form1
     Private Const coeff_correcteur_longueur_link_a_vol_d_oiseau = 1.15
     Private Const demi_largeur_1 = 1
     Private Const demi_largeur_2 = 15
-    Private Const demi_largeur_11 = 33
     Private Const demi_largeur_18 = 55
     Private Const nombre_max_categories_de_vehicules = 4
     Private Const num_ligne_premier_scenario = 47
