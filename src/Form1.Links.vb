@@ -21,7 +21,7 @@ Partial Public Class Form1
         Affichage_verbose_log_fenetre_log_retour_ligne(True, True, True, nom_du_fichier_csv_sans_l_extension & extension_csv)
 
         ' Row 1 is the header, since every scan starts at row 2. The nbre_max_troncons + 5 rows
-        ' leave the room that the connector rows written at 215 also use.
+        ' leave the room that the connector rows written below also use.
         Redim_et_remplit_un_tableau_string_a_partir_du_fichier_d_entree_csv_en_cours(nbre_max_troncons + 5, nombre_de_colonnes_max_des_fichiers_csv, nom_du_fichier_csv_sans_l_extension)
 
         ' A row whose geometry cell contains "EMPTY" is reported as critical before any counting
@@ -115,8 +115,7 @@ Partial Public Class Form1
 
         ReDim link_ouvert_au_sub_parent(nbre_de_scenarios, row_max_link, nbr_of_sub_parent_modes)
 
-        ' Arbo index 0 is the base slot. Indexes 1 to nombre_d_arbo are filled from it at 422 and
-        ' 487.
+        ' Arbo index 0 is the base slot. Indexes 1 to nombre_d_arbo are filled from it below.
         ReDim debits_mode_veh_output_link(nbr_of_sub_parent_modes, nbre_de_scenarios, nombre_d_arbo, row_max_link)
         ReDim debits_tv_link(nbre_de_scenarios, nombre_d_arbo, row_max_link)
         ReDim debits_uvp_link(nbre_de_scenarios, nombre_d_arbo, row_max_link)
@@ -178,7 +177,7 @@ Partial Public Class Form1
             link_1_fixe(row_link_i).largeur_dm = 0
 
             ' The free-flow time stays at the maximum until a category with a positive speed
-            ' replaces it at 314.
+            ' replaces it below.
             link_1_fixe(row_link_i).tps_s_parcours_a_vide = cout_gen_trajet_max
             link_1_fixe(row_link_i).vitesse_en_ms_a_vide = 0
 
@@ -257,7 +256,7 @@ Partial Public Class Form1
             contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis) = CStr(id_qgis_max_des_links_avec_les_connecteurs)
 
             ' Column 5 is the length and columns 7 to 9 are the ×100 cost factors. Column 1 is
-            ' left empty, so the node-building loop at 568 skips these rows.
+            ' left empty, so the node-building loop below skips these rows.
             contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_longueur) = "100"
             ' Connector rows use category ID 10. The row loop below checks it like any other link,
             ' so category 10 must exist in row_de_la_id_category and be below id_max_categories.
@@ -308,8 +307,8 @@ Partial Public Class Form1
 
         ligne_en_cours = 1
         ' Link row n is read from file line n + 1, covering real links first and then the
-        ' connector rows written above. A row whose ID is zero or less keeps the defaults set at
-        ' 133.
+        ' connector rows written above. A row whose ID is zero or less keeps the defaults set
+        ' above.
         For numero_de_row_ordre_du_link = 1 To row_max_link
             ligne_en_cours = numero_de_row_ordre_du_link + 1
             If Cell_pas_vide((contenu_du_fichier_txt_csv_en_tableau(ligne_en_cours, col_id_QGis))) Then
@@ -342,7 +341,7 @@ Partial Public Class Form1
                                 link_1_fixe(numero_de_row_ordre_du_link).est_autoroute_ou_denivele = categorie_troncons(link_1_fixe(numero_de_row_ordre_du_link).row_category).autoroute_ou_denivele
 
                                 ' Periods 1 and 2 are the peak hours, matching the counts chosen
-                                ' at 381 and 389, and they use hourly capacity. Period 3 and above
+                                ' below, and they use hourly capacity. Period 3 and above
                                 ' use daily capacity.
                                 If choix_periode_jour_as_byte < 3 Then
                                     'periode heures de pointes
@@ -515,7 +514,7 @@ Partial Public Class Form1
             Next numero_de_row_ordre_du_link
         Next scenario_i
 
-        ' Only real links are decoded here. Connector access is set from the zones at 770.
+        ' Only real links are decoded here. Connector access is set from the zones below.
         For scenario_i = 1 To nbre_de_scenarios
             For numero_de_row_ordre_du_link = 1 To row_max_des_links_hors_connecteurs
                 ligne_en_cours = numero_de_row_ordre_du_link + 1
@@ -812,7 +811,7 @@ Partial Public Class Form1
         Next row_i_noeud
 
         ' Network nodes get the coordinates and IDs found above. Zone nodes are filled separately
-        ' at 734.
+        ' below.
         For row_i_noeud = row_max_zone + 1 To row_max_noeud
             noeud(row_i_noeud).id_noeud = provisoire_row_noeud_id_noeud(row_i_noeud)
             noeud(row_i_noeud).noeud_existe = True
@@ -942,7 +941,7 @@ Partial Public Class Form1
         Next row_link_i
 
         For row_link_i = 1 To row_max_link
-            ' A link end that never received a node maps to node row 0. The checks at 858 report
+            ' A link end that never received a node maps to node row 0. The checks below report
             ' such links but do not reject them.
             noeud_id_depart_du_row_link(row_link_i) = noeud(noeud_row_depart_du_id_link(link_1_fixe(row_link_i).id_qgis_link)).id_noeud
             noeud_id_arrivee_du_row_link(row_link_i) = noeud(noeud_row_arrivee_du_id_link(link_1_fixe(row_link_i).id_qgis_link)).id_noeud

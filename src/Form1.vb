@@ -6,13 +6,9 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Const nbr_max_of_trips_matrix = 10
-    ''' <summary>
-    ''' Boolean constants are written as numbers: 0 converts to False and any other value to True.
-    ''' This one and the next are off, and the one after is on.
-    ''' </summary>
-    Private Const mon_debug As Boolean = 0
-    Private Const afficher_messages_en_cours_programme_bool As Boolean = 0
-    Private Const indiquer_les_chemins_inexistants As Boolean = 1
+    Private Const mon_debug As Boolean = False
+    Private Const afficher_messages_en_cours_programme_bool As Boolean = False
+    Private Const indiquer_les_chemins_inexistants As Boolean = True
     Private Const coeff_taille_txt As Integer = 3
     Private Const seuil_affichage_des_variations_en_pc As Integer = 3
     Private Const car_point_virgule As String = ";"
