@@ -69,7 +69,7 @@ Partial Public Class Form1
             If link_2_suite(scenario_i, i).est_ouvert_a_la_circulation_des_veh_VL_PL = True Then
                 ' The half-width scales with capacity by the per-scenario factor and is never
                 ' below 1 px.
-                demi_largeur_trait_dbl = CDbl(link_1_fixe(i).capacity) * coeff_mult_largeur_trait_dbl(scenario_i)
+                demi_largeur_trait_dbl = link_1_fixe(i).capacity * coeff_mult_largeur_trait_dbl(scenario_i)
                 If demi_largeur_trait_dbl < 1 Then demi_largeur_trait_dbl = 1
                 couleur_trait = "Gainsboro"
                 x1 = noeud(row_noeud_du_id_noeud(noeud_id_depart_du_row_link(i))).x_pour_affichage : y1 = noeud(row_noeud_du_id_noeud(noeud_id_depart_du_row_link(i))).y_pour_affichage
@@ -83,7 +83,7 @@ Partial Public Class Form1
                 decalage_x = -y2 + y1
                 decalage_y = -x1 + x2
                 longueur_du_troncon_dbl = decalage_x * decalage_x + decalage_y * decalage_y
-                longueur_du_troncon_dbl = CDbl(System.Math.Sqrt(longueur_du_troncon_dbl))
+                longueur_du_troncon_dbl = System.Math.Sqrt(longueur_du_troncon_dbl)
                 decalage_x = decalage_x / longueur_du_troncon_dbl
                 decalage_x = decalage_x * (demi_largeur_trait_dbl + 1.0#)
                 decalage_y = decalage_y / longueur_du_troncon_dbl
@@ -102,12 +102,12 @@ Partial Public Class Form1
 
         For i = 1 To row_max_link
             If link_2_suite(scenario_i, i).est_ouvert_a_la_circulation_des_veh_VL_PL = True Then
-                demi_largeur_trait_dbl = CDbl(debits_uvp_link(scenario_i, 0, i)) * coeff_mult_largeur_trait_dbl(scenario_i)
+                demi_largeur_trait_dbl = debits_uvp_link(scenario_i, 0, i) * coeff_mult_largeur_trait_dbl(scenario_i)
                 If demi_largeur_trait_dbl < 1 Then demi_largeur_trait_dbl = 1
                 ' Saturation is the truncated percentage of flow over capacity. Example: flow 950
                 ' and capacity 1000 give 95, which is red. A zero capacity gives an infinite or
                 ' NaN quotient, and CInt throws OverflowException.
-                pipo_double_0 = 100.0# * CDbl(debits_uvp_link(scenario_i, 0, i))
+                pipo_double_0 = 100.0# * debits_uvp_link(scenario_i, 0, i)
                 pipo_int_1 = CInt(Math.Truncate(pipo_double_0 / link_1_fixe(i).capacity))
                 couleur_trait = "gainsboro"
                 If pipo_int_1 > 110 Then
@@ -151,7 +151,7 @@ Partial Public Class Form1
                 decalage_y = -x1 + x2
 
                 longueur_du_troncon_dbl = decalage_x * decalage_x + decalage_y * decalage_y
-                longueur_du_troncon_dbl = CDbl(System.Math.Sqrt(longueur_du_troncon_dbl))
+                longueur_du_troncon_dbl = System.Math.Sqrt(longueur_du_troncon_dbl)
 
                 decalage_x = decalage_x / longueur_du_troncon_dbl
                 decalage_x = decalage_x * (demi_largeur_trait_dbl + 1.0#)
@@ -166,10 +166,10 @@ Partial Public Class Form1
 
                 ' Truncating to whole numbers keeps CStr from writing a culture-dependent decimal
                 ' separator into the path data.
-                x1 = CDbl(Math.Truncate(x1))
-                x2 = CDbl(Math.Truncate(x2))
-                y1 = CDbl(Math.Truncate(y1))
-                y2 = CDbl(Math.Truncate(y2))
+                x1 = Math.Truncate(x1)
+                x2 = Math.Truncate(x2)
+                y1 = Math.Truncate(y1)
+                y2 = Math.Truncate(y2)
 
                 ' The path id is the link row i. The travel-time label below finds its path
                 ' through "#" & i, so both must use the same number.
@@ -196,13 +196,13 @@ Partial Public Class Form1
                 decalage_x = -y2 + y1
                 decalage_y = -x1 + x2
                 longueur_du_troncon_dbl = decalage_x * decalage_x + decalage_y * decalage_y
-                longueur_du_troncon_dbl = CDbl(System.Math.Sqrt(longueur_du_troncon_dbl))
+                longueur_du_troncon_dbl = System.Math.Sqrt(longueur_du_troncon_dbl)
                 decalage_x = decalage_x / longueur_du_troncon_dbl
                 decalage_x = decalage_x * (demi_largeur_trait_dbl + 1.0#)
                 decalage_y = decalage_y / longueur_du_troncon_dbl : decalage_y = decalage_y * (demi_largeur_trait_dbl + 1.0#)
 
-                coord_x = CDbl(Math.Truncate(coord_x + 2.0# * decalage_x))
-                coord_y = CDbl(Math.Truncate(coord_y + 2.0# * decalage_y))
+                coord_x = Math.Truncate(coord_x + 2.0# * decalage_x)
+                coord_y = Math.Truncate(coord_y + 2.0# * decalage_y)
 
                 ' The label size grows with flow and real length, each capped at 500, scaled to at
                 ' most 40. Example: flow 300 and length 200 give 40 × 500 / 1000 = 20, which
@@ -217,7 +217,7 @@ Partial Public Class Form1
                 If link_1_fixe(i).longueur_reelle_en_m > 500 Then
                     pippox_double = pippox_double + 500
                 Else
-                    pippox_double = pippox_double + CDbl(link_1_fixe(i).longueur_reelle_en_m)
+                    pippox_double = pippox_double + link_1_fixe(i).longueur_reelle_en_m
                 End If
                 pippox_double = pippox_double / 1000.0#
                 pippox_double = 40.0# * pippox_double
@@ -226,9 +226,9 @@ Partial Public Class Form1
                     ' Seconds become "minutes m seconds", with the seconds padded to two digits.
                     ' Example: 125 s gives " 2m05". The leading space comes from Str, which pads
                     ' non-negative numbers.
-                    pipo_double_1 = CDbl(Math.Truncate(link_2_suite(scenario_i, i).tps_parcours_en_charge_en_s / 60.0#))
+                    pipo_double_1 = Math.Truncate(link_2_suite(scenario_i, i).tps_parcours_en_charge_en_s / 60.0#)
                     pipo_double_2 = link_2_suite(scenario_i, i).tps_parcours_en_charge_en_s - 60.0# * pipo_double_1
-                    pipo_double_2 = CDbl(Math.Truncate(pipo_double_2))
+                    pipo_double_2 = Math.Truncate(pipo_double_2)
                     If pipo_double_2 < 10 Then
                         duree_en_texte = Str(pipo_double_1) & "m0" & pipo_double_2
                     Else
@@ -279,9 +279,9 @@ Partial Public Class Form1
         ' minutes/seconds format, written 10 px right of and 20 px below the node.
         For row_i_noeud = 1 To row_max_noeud
             If noeud(row_i_noeud).noeud_existe = True Then
-                pipo_double_1 = CDbl(Math.Truncate(cout_tps_pour_isochrone_atteinte_du_row_noeud(row_i_noeud) / 60.0#))
+                pipo_double_1 = Math.Truncate(cout_tps_pour_isochrone_atteinte_du_row_noeud(row_i_noeud) / 60.0#)
                 pipo_double_2 = cout_tps_pour_isochrone_atteinte_du_row_noeud(row_i_noeud) - 60.0# * pipo_double_1
-                pipo_double_2 = CDbl(Math.Truncate(pipo_double_2))
+                pipo_double_2 = Math.Truncate(pipo_double_2)
                 If pipo_double_2 < 10 Then
                     duree_en_texte = Str(pipo_double_1) & "m0" & pipo_double_2
                 Else
